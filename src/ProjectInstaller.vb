@@ -1,0 +1,16 @@
+''' <summary>
+''' Registers EmergencyPlayerService to run as LocalSystem, set up in InitializeComponent.
+''' </summary>
+Public Class ProjectInstaller
+
+    Public Sub New()
+        MyBase.New()
+
+        'This call is required by the Component Designer.
+        InitializeComponent()
+
+        'Add initialization code after the call to InitializeComponent
+
+    End Sub
+
+End Class

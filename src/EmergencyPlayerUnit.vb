@@ -9,7 +9,6 @@ Imports NAudio.Wave.SampleProviders
 Imports System.ServiceProcess
 Imports HtmlAgilityPack
 Imports MailKit.Net.Smtp
-Imports MimeKit
 Imports MailKit
 Imports System.IO
 Imports Newtonsoft.Json

@@ -85,7 +85,7 @@ Public Class EmergencyFilePlayer
 
     ' Create ReaderStream according to file type
     Public Function CreateReaderStream(fileName As String) As Boolean
-        fileName = fileName
+        _FileName = fileName
         Try
             logger.Info(String.Format("{0} Creating reader stream for file: {1}", _playername, fileName))
 
@@ -118,6 +118,12 @@ Public Class EmergencyFilePlayer
 
             Dim l As Integer = fileName.ToString().LastIndexOf(".")
             Dim jsonFilename As String = Left(fileName, l) + ".json"
+            ' The sidecar's segue and markerid are source-byte positions; empty or missing leaves 0 (off).
+            If File.Exists(jsonFilename) Then
+                Dim sidecar As JObject = JObject.Parse(File.ReadAllText(jsonFilename))
+                Integer.TryParse(CStr(sidecar("segue")), _segue)
+                Integer.TryParse(CStr(sidecar("markerid")), _markerid)
+            End If
 
         Catch ex As Exception
             ' Any failure is logged and returns False, so callers must check the result before

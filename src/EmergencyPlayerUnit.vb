@@ -927,10 +927,8 @@ Public Class EmergencyPlayerUnit
         ' .data.json sidecars also end in .json and are excluded as well.
         Dim fileEntriesFilter = fileEntries.Where(Function(name) Not name.EndsWith(".json")).ToList
         For filecount = 0 To fileEntriesFilter.Count - 1
-            ' Takes the text after the last backslash. LastIndexOf is zero-based and Mid is
-            ' one-based, hence + 2. Example: for C:\a\b.wav, LastIndexOf gives 4, so Mid starts at
-            ' 6 and returns b.wav.
-            OldfileList.Add(Mid(fileEntriesFilter(filecount), fileEntriesFilter(filecount).LastIndexOf("\") + 2, fileEntriesFilter(filecount).Length - fileEntriesFilter(filecount).LastIndexOf("\")))
+            ' The name after the last separator, whichever form the path is in. Example: C:\a\b.wav gives b.wav.
+            OldfileList.Add(System.IO.Path.GetFileName(fileEntriesFilter(filecount)))
         Next
         Dim missingAsset = OldfileList.Except(NewfileList)
         For x = 0 To missingAsset.Count - 1
@@ -943,7 +941,7 @@ Public Class EmergencyPlayerUnit
                 System.IO.File.Delete(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & local & ".json")
             End If
 
-            Dim oldasset As audioAsset = EmergencyPlayList.findAsset(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & missingAsset(x))
+            Dim oldasset As audioAsset = EmergencyPlayList.findAsset(System.IO.Path.GetFullPath(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & missingAsset(x)))
             If oldasset IsNot Nothing Then
                 ' Runs on the worker queue, so removal is locked on the playlist object. Only code
                 ' that locks the same object is kept out.
@@ -1245,6 +1243,7 @@ Public Class EmergencyPlayerUnit
             x.stop_server = True
             x.StopListening()
             tcpServer.all_servers.Remove(x)
+            Return True
         End If
         Return False
     End Function
@@ -2305,7 +2304,7 @@ Public Class EmergencyPlayerUnit
         Dim fileEntries As String() = Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid)
         Dim fileEntriesFilter = fileEntries.Where(Function(name) Not name.EndsWith(".json")).ToList
         For counter = 0 To fileEntriesFilter.Count - 1
-            EmergencyPlayList.AddItemNoUpdate(New audioAsset(fileEntriesFilter(counter), Me.EmergencyPlayerUnitGuid, assetEventArg.assetType.playlists))
+            EmergencyPlayList.AddItemNoUpdate(New audioAsset(System.IO.Path.GetFullPath(fileEntriesFilter(counter)), Me.EmergencyPlayerUnitGuid, assetEventArg.assetType.playlists))
         Next
         logger.Debug("Player_" & playerid & " Loading PlayList  " & JsonConvert.SerializeObject(EmergencyPlayList).ToString)
 
@@ -2313,7 +2312,7 @@ Public Class EmergencyPlayerUnit
         Dim fileEntriesStationID = Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory & "StationID\" & "Player_" & playerid)
         Dim fileEntriesStationIDFilter = fileEntriesStationID.Where(Function(name) Not name.EndsWith(".json")).ToList
         For counter = 0 To fileEntriesStationIDFilter.Count - 1
-            StationdIDList.AddItemNoUpdate(New audioAsset(fileEntriesStationIDFilter(counter), Me.EmergencyPlayerUnitGuid, assetEventArg.assetType.stationid))
+            StationdIDList.AddItemNoUpdate(New audioAsset(System.IO.Path.GetFullPath(fileEntriesStationIDFilter(counter)), Me.EmergencyPlayerUnitGuid, assetEventArg.assetType.stationid))
         Next
         logger.Debug("Player_" & playerid & " Loading StationID List  " & JsonConvert.SerializeObject(StationdIDList).ToString)
         playListLoaded = True

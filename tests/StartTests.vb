@@ -1,0 +1,138 @@
+Imports System.Text
+Imports EmergencyPlayer
+
+''' <summary>
+''' The service's start and what it joins: units, control ports, the Axia node and mail.
+''' </summary>
+Public Class StartTests
+    <Fact>
+    Public Sub StartServesBothUnitsAndStopFreesThePort()
+        NewDevices(1, 0.5, 440)
+        Dim port = FreePort()
+        Dim service As New TestService(Settings(port, UnitSettings(NextPlayerId(), "North"), UnitSettings(NextPlayerId(), "South")))
+        service.Start()
+        Using client As New LineClient(port)
+            Dim units = client.SendAndWait("GET EmergencyPlayerUnits", "END")
+            Assert.Contains("NAME=North", units)
+            Assert.Contains("NAME=South", units)
+        End Using
+        service.Stop()
+        Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", port))
+    End Sub
+
+    <Fact>
+    Public Sub SilentInputPlaysThePlaylistUntilTheInputReturns()
+        ' Tone at 0.8, four seconds of silence, tone again; the track is a quieter tone at 0.2.
+        Dim output = NewDevices(2, 0.8, 440, 4, 0, 0, 4, 0.8, 440)
+        Dim port = FreePort()
+        Dim player = NextPlayerId()
+        Dim service As New TestService(Settings(port, UnitSettings(player)))
+        WriteWav(Path.Combine(PlayListFolder(player), "track.wav"), 44100, 10, 0.2, 1000)
+        service.Start()
+        Try
+            Using client As New LineClient(port)
+                client.WaitFor("PLAYER_" & player & ".PLAYERSTATE=AUTO_PLAY", 10)
+                Assert.Equal(EmergencyPlayerUnit.Player_State.AUTO_PLAY, service.Units(0).PlayerState)
+                Dim afterPlay = client.Text.Length
+                client.WaitFor("PLAYER_" & player & ".PLAYERSTATE=AUTO_IDLE", 10, afterPlay)
+                Assert.Equal(EmergencyPlayerUnit.Player_State.AUTO_IDLE, service.Units(0).PlayerState)
+            End Using
+            Dim peaks = OutputPeaks(output)
+            Dim firstTone = peaks.FindIndex(Function(p) p > 0.7)
+            Assert.True(firstTone >= 0, "the input tone reaches the output")
+            Assert.Contains(peaks.Skip(firstTone), Function(p) p > 0.15 AndAlso p < 0.3)
+        Finally
+            service.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ModeChangeSendsTheGpiLineToTheAxiaNode()
+        NewDevices(1, 0.5, 440)
+        Dim node As New TcpListener(Net.IPAddress.Loopback, 0)
+        node.Start()
+        Dim port = FreePort()
+        Dim player = NextPlayerId()
+        Dim unit = UnitSettings(player)
+        unit("StatusPorts") = JArray.Parse("[{""Port"": 7, ""Pin2"": ""manual""}]")
+        Dim settings = TestHost.Settings(port, unit)
+        settings("Axia") = New JObject From {{"address", "127.0.0.1"}, {"port", CType(node.LocalEndpoint, Net.IPEndPoint).Port}}
+        Dim service As New TestService(settings)
+        service.Start()
+        Try
+            Using nodeSide = node.AcceptTcpClient(), client As New LineClient(port)
+                client.SendAndWait("LOGIN", "USER LOGGED IN")
+                client.SendAndWait("SET PLAYER_" & player & ".CONTROL=MANUAL", "MODE=MANUAL")
+                Dim received As New StringBuilder
+                Dim buffer(1023) As Byte
+                nodeSide.ReceiveTimeout = 5000
+                While Not received.ToString().Contains("GPI 7 xLxxx")
+                    received.Append(Encoding.ASCII.GetString(buffer, 0, nodeSide.GetStream().Read(buffer, 0, buffer.Length)))
+                End While
+                Assert.Contains("GPI 7 xLxxx" & vbCrLf, received.ToString())
+            End Using
+        Finally
+            service.Stop()
+            node.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ModeChangeMailsTheUnitsEmailGroup()
+        NewDevices(1, 0.5, 440)
+        Dim smtp As New TcpListener(Net.IPAddress.Loopback, 0)
+        smtp.Start()
+        Dim port = FreePort()
+        Dim player = NextPlayerId()
+        Dim unit = UnitSettings(player, "U" & player)
+        unit("EmailGroup") = "group-1"
+        Dim settings = TestHost.Settings(port, unit)
+        settings("EmailSettings") = JObject.Parse("{""Server"": {""server"": ""127.0.0.1"", ""port"": " & CType(smtp.LocalEndpoint, Net.IPEndPoint).Port & ", ""mailfrom"": ""player@localhost""}, ""emailGroups"": [{""_guid"": ""group-1"", ""address"": ""onair@localhost""}]}")
+        Dim service As New TestService(settings)
+        service.Start()
+        Try
+            Using client As New LineClient(port)
+                client.SendAndWait("LOGIN", "USER LOGGED IN")
+                client.Send("SET PLAYER_" & player & ".PLAYERMODE=MANUAL")
+            End Using
+            Dim mail = ReceiveMail(smtp)
+            Assert.Contains("RCPT TO:<onair@localhost>", mail)
+            Assert.Contains("Subject: Emergency Player - U" & player & " Mode Change:MANUAL", mail)
+        Finally
+            service.Stop()
+            smtp.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Just enough SMTP to take one message; gives the whole conversation.
+    ''' </summary>
+    Private Function ReceiveMail(smtp As TcpListener) As String
+        Dim conversation As New StringBuilder
+        Using connection = smtp.AcceptTcpClient(), stream = connection.GetStream(), reader As New StreamReader(stream), writer As New StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+            connection.ReceiveTimeout = 10000
+            writer.WriteLine("220 localhost ESMTP")
+            Dim line = reader.ReadLine()
+            While line IsNot Nothing
+                conversation.AppendLine(line)
+                If line.StartsWith("EHLO") Then
+                    writer.WriteLine("250 localhost")
+                ElseIf line = "DATA" Then
+                    writer.WriteLine("354 go ahead")
+                    Do
+                        line = reader.ReadLine()
+                        conversation.AppendLine(line)
+                    Loop Until line = "."
+                    writer.WriteLine("250 queued")
+                ElseIf line = "QUIT" Then
+                    writer.WriteLine("221 bye")
+                    Exit While
+                Else
+                    writer.WriteLine("250 OK")
+                End If
+                line = reader.ReadLine()
+            End While
+        End Using
+        Return conversation.ToString()
+    End Function
+End Class

@@ -19,6 +19,8 @@ Public Class EmergencyPlayerService
     Public EmailServerSettings As New EmailSettings
     Public GlobalBlackout As New List(Of AudioBlackOut)
     Private ReadOnly connections As New Dictionary(Of String, TCPConnection)
+    Public SyncServer As assetSyncServer
+    Public SyncClients As AssetClientList
 
     Public Sub New()
         ServiceName = "EmergencyPlayerService"
@@ -62,15 +64,28 @@ Public Class EmergencyPlayerService
             axia.AddConnection(GetConnection(CStr(settings("Axia")("address")) & ":" & CStr(settings("Axia")("port"))))
         End If
 
+        Dim syncSettings As JToken = settings("SyncServer")
+        If syncSettings IsNot Nothing Then SyncServer = New assetSyncServer(CStr(syncSettings("name")), CBool(syncSettings("secure")), CStr(syncSettings("address")), CInt(syncSettings("port")), CStr(syncSettings("serverid")), logger, Units)
+        SyncClients = New AssetClientList(Units, logger)
+
         For Each unitSettings As JObject In settings("Units")
             Dim unit As New EmergencyPlayerUnit(New EmergencyPlayerSettings, logger, LameList, CInt(unitSettings("playerid")), EmailServerSettings, GlobalBlackout, CStr(unitSettings("EmergencyPlayerUnitGuid")))
             JsonConvert.PopulateObject(unitSettings.ToString(), unit)
             AddHandler unit.UpdateAxia, Sub(msg As String)
                                             If axia IsNot Nothing AndAlso axia.useAxia Then axia.AxiaConnected = axia.connection.Send(msg)
                                         End Sub
-            AddHandler unit.UpdateWS, Sub(msg As String, server As String) GetConnection(server).Send(msg)
+            AddHandler unit.UpdateWS, Sub(msg As String, wsServer As String) GetConnection(wsServer).Send(msg)
+            AddHandler unit.updateAudioAsset, AddressOf HandOnAssetUpdate
             Units.Add(unit)
             unit.StartLoad()
+        Next
+
+        For Each clientSettings As JObject In If(settings("SyncClients"), New JArray)
+            Dim client As New assetSyncClient(clientSettings, logger)
+            For Each subscription In clientSettings("subscriptions")
+                client.addNewSub(subscription.ToObject(Of subPair)())
+            Next
+            SyncClients.AddItem(client)
         Next
 
         Dim controlPorts As IEnumerable(Of Integer) = If(settings("ControlPorts")?.ToObject(Of List(Of Integer))(), New List(Of Integer) From {4010})
@@ -83,6 +98,24 @@ Public Class EmergencyPlayerService
 
         If axia IsNot Nothing Then Units.ForEach(Sub(unit) unit.UpdateSnakeModeGPO())
         logger.Info("EmergencyPlayerService started with " & Units.Count & " units")
+    End Sub
+
+    ''' <summary>
+    ''' Subscriptions go to the sync server; other asset updates to each client that subscribes to
+    ''' the unit, addressed to the subscription's remote unit.
+    ''' </summary>
+    Private Sub HandOnAssetUpdate(id As String, asset As Object, args As assetEventArg)
+        If args.update = assetEventArg.updateType.subscribe Then
+            SyncServer?.addPlayer(asset)
+        ElseIf args.update = assetEventArg.updateType.unsubscribe Then
+            SyncServer?.sendunsubscriptiontoMaster(id, asset.localunit, asset.remoteunit)
+        Else
+            For Each client In SyncClients.MyList.ToArray()
+                For Each subscription In client.subscribtionList.FindAll(Function(pair) pair.localunit = id)
+                    client.sendUpdate(New assetUpdateWorker(id, asset, args), subscription.remoteunit)
+                Next
+            Next
+        End If
     End Sub
 
     ''' <summary>

@@ -1,0 +1,102 @@
+Imports System.Net
+Imports EmergencyPlayer
+
+''' <summary>
+''' Asset sync with the sync server and sync clients; an HttpListener here stands in for both.
+''' </summary>
+Public Class SyncTests
+    ''' <summary>
+    ''' Answers /sync, /subscribe and /getunits with one remote unit, everything else with {}, and
+    ''' keeps each request as "path?query body".
+    ''' </summary>
+    Private Class FakeSyncServer
+        Implements IDisposable
+        Public ReadOnly Port As Integer = FreePort()
+        Public ReadOnly Requests As New List(Of String)
+        Private ReadOnly listener As New HttpListener
+
+        Public Sub New()
+            listener.Prefixes.Add("http://127.0.0.1:" & Port & "/")
+            listener.Start()
+            Dim serve As New Thread(Sub()
+                                        Try
+                                            While True
+                                                Dim context = listener.GetContext()
+                                                Dim body = New StreamReader(context.Request.InputStream).ReadToEnd()
+                                                SyncLock Requests
+                                                    Requests.Add(context.Request.Url.AbsolutePath & context.Request.Url.Query & " " & body)
+                                                End SyncLock
+                                                Dim answer = If(context.Request.Url.AbsolutePath = "/getunits", "[{""guid"": ""remote-1"", ""name"": ""Remote One""}]", If(context.Request.Url.AbsolutePath = "/sync" OrElse context.Request.Url.AbsolutePath = "/subscribe", "[{""id"": ""remote-1"", ""name"": ""Remote One""}]", "{}"))
+                                                Dim data = Text.Encoding.UTF8.GetBytes(answer)
+                                                context.Response.OutputStream.Write(data, 0, data.Length)
+                                                context.Response.Close()
+                                            End While
+                                        Catch ex As Exception
+                                        End Try
+                                    End Sub) With {.IsBackground = True}
+            serve.Start()
+        End Sub
+
+        Public Function WaitFor(path As String, Optional contains As String = "", Optional seconds As Integer = 5) As String
+            Dim found As String = Nothing
+            WaitUntil(Function()
+                          SyncLock Requests
+                              found = Requests.FirstOrDefault(Function(r) r.StartsWith(path) AndAlso r.Contains(contains))
+                          End SyncLock
+                          Return found IsNot Nothing
+                      End Function, seconds)
+            Assert.True(found IsNot Nothing, path & " with " & contains & " arrives")
+            Return found
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            listener.Close()
+        End Sub
+    End Class
+
+    Private Function SyncSettings(sync As FakeSyncServer, unit As JObject) As JObject
+        Dim settings = TestHost.Settings(FreePort(), unit)
+        settings("SyncServer") = JObject.Parse("{""name"": ""sync"", ""secure"": false, ""address"": ""127.0.0.1"", ""port"": " & sync.Port & ", ""serverid"": ""srv-1""}")
+        settings("SyncClients") = JArray.Parse("[{""name"": ""peer"", ""secure"": false, ""address"": ""127.0.0.1"", ""port"": " & sync.Port & ", ""id"": ""peer-1"", ""serverid"": ""srv-1"", ""subscriptions"": [{""localunit"": """ & CStr(unit("EmergencyPlayerUnitGuid")) & """, ""remoteunit"": ""far-unit""}]}]")
+        Return settings
+    End Function
+
+    <Fact>
+    Public Sub StartRegistersWithTheServerAndSubscribesTheSyncedUnit()
+        NewDevices(1, 0.5, 440)
+        Using sync As New FakeSyncServer
+            Dim unit = UnitSettings(NextPlayerId())
+            unit("syncAssetSettings") = JObject.Parse("{""syncEnabled"": true, ""serverID"": ""srv-1"", ""unitID"": ""remote-1""}")
+            Dim service As New TestService(SyncSettings(sync, unit))
+            service.Start()
+            Try
+                sync.WaitFor("/sync")
+                sync.WaitFor("/getunits")
+                Assert.Contains("""remoteunit"":""remote-1""", sync.WaitFor("/subscribe", CStr(unit("EmergencyPlayerUnitGuid"))))
+                Assert.True(WaitUntil(Function() service.Units(0).syncAssetSettings._unitIDName = "Remote One", 5))
+            Finally
+                service.Stop()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClientsGetTheAssetListAndNewPlaylistFiles()
+        NewDevices(1, 0.5, 440)
+        Using sync As New FakeSyncServer
+            Dim player = NextPlayerId()
+            Dim service As New TestService(SyncSettings(sync, UnitSettings(player)))
+            Directory.CreateDirectory(PlayListFolder(player))
+            service.Start()
+            Try
+                sync.WaitFor("/subscribedassetslist", """remoteunit"":""far-unit""")
+                WriteWav(Path.Combine(PlayListFolder(player), "jingle.wav"), 44100, 1, 0.5, 800)
+                Assert.Contains("""remoteunit"":""far-unit""", sync.WaitFor("/assetupdate", "jingle.wav", 25))
+                service.SyncClients.MyList(0).sendAsset(CStr(service.Units(0).EmergencyPlayerUnitGuid), "far-unit", "1", Path.Combine(PlayListFolder(player), "jingle.wav"), "2")
+                sync.WaitFor("/uploadfile?guid=far-unit&type=PlayLists")
+            Finally
+                service.Stop()
+            End Try
+        End Using
+    End Sub
+End Class

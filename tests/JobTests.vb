@@ -6,10 +6,6 @@ Imports EmergencyPlayer
 ''' each through the started service.
 ''' </summary>
 Public Class JobTests
-    Private Shared Function Today(Optional hours As Integer = 0) As String
-        Return Date.Today.AddHours(hours).ToString("s")
-    End Function
-
     <Fact>
     Public Sub ManualControlPlaysSkipsGoesBackStopsAndReturnsLive()
         Dim output = NewDevices(1, 0.8, 440)
@@ -50,17 +46,19 @@ Public Class JobTests
     <InlineData(False)>
     <InlineData(True)>
     Public Sub BlackoutHoldsTheFallbackBack(globalBlackout As Boolean)
-        NewDevices(1, 0, 0)
+        ' Live for three seconds, then silent; the blackout begins after two.
+        NewDevices(3, 0.8, 440, 10, 0, 0)
         Dim port = FreePort()
         Dim player = NextPlayerId()
-        Dim blackout = JArray.Parse("[{""name"": ""Works"", ""starttime"": """ & Today() & """, ""endtime"": """ & Date.Now.AddHours(1).ToString("s") & """}]")
+        Dim blackout = JArray.Parse("[{""name"": ""Works"", ""starttime"": """ & Date.Now.AddSeconds(2).ToString("s") & """, ""endtime"": """ & Date.Now.AddHours(1).ToString("s") & """}]")
         Dim unit = UnitSettings(player)
         Dim settings = TestHost.Settings(port, unit)
         If globalBlackout Then settings("GlobalBlackout") = blackout Else unit("AudioBlackOut") = blackout
         settings("Units")(0) = unit
         Dim service As New TestService(settings)
         WriteWav(Path.Combine(PlayListFolder(player), "track.wav"), 44100, 5, 0.2, 1000)
-        Using client As New LineClient(TcpPortAfterStart(service, port))
+        service.Start()
+        Using client As New LineClient(port)
             client.WaitFor("PLAYER_" & player & ".AUDIOBLACKOUT=TRUE")
             client.WaitFor("PLAYER_" & player & ".PLAYERSTATE=AUTO_BLACKOUT", 5)
             Thread.Sleep(500)
@@ -70,24 +68,17 @@ Public Class JobTests
         service.Stop()
     End Sub
 
-    ''' <summary>
-    ''' Starts the service and gives its control port, for a client that must see the first lines.
-    ''' </summary>
-    Private Shared Function TcpPortAfterStart(service As TestService, port As Integer) As Integer
-        service.Start()
-        Return port
-    End Function
-
     <Fact>
     Public Sub AudioEventPlaysATrackOverLiveInput()
         NewDevices(1, 0.8, 440)
         Dim port = FreePort()
         Dim player = NextPlayerId()
         Dim unit = UnitSettings(player)
-        unit("AudioPlayEvent") = JArray.Parse("[{""Name"": ""News"", ""StartTime"": """ & Today() & """, ""EndTime"": """ & Date.Now.AddHours(1).ToString("s") & """}]")
+        unit("AudioPlayEvent") = JArray.Parse("[{""Name"": ""News"", ""StartTime"": """ & Date.Now.AddSeconds(2).ToString("s") & """, ""EndTime"": """ & Date.Now.AddHours(1).ToString("s") & """}]")
         Dim service As New TestService(Settings(port, unit))
         WriteWav(Path.Combine(PlayListFolder(player), "track.wav"), 44100, 10, 0.2, 1000)
-        Using client As New LineClient(TcpPortAfterStart(service, port))
+        service.Start()
+        Using client As New LineClient(port)
             client.WaitFor("PLAYER_" & player & ".AUDIOEVENT=TRUE")
             Assert.Contains("PLAYER_" & player & ".PLAYERSTATE=AUDIO_EVENT", client.Text)
             Assert.NotEmpty(service.Units(0).playerList)

@@ -32,11 +32,19 @@ End Class
 ''' </summary>
 Public Class LineClient
     Implements IDisposable
-    Private ReadOnly client As TcpClient
+    Private client As TcpClient
     Private ReadOnly received As New StringBuilder
 
     Public Sub New(port As Integer)
-        client = New TcpClient("127.0.0.1", port)
+        ' The control port opens on its own thread just after the start returns.
+        WaitUntil(Function()
+                      Try
+                          client = New TcpClient("127.0.0.1", port)
+                          Return True
+                      Catch ex As SocketException
+                          Return False
+                      End Try
+                  End Function, 5)
         Dim reader As New Thread(Sub()
                                      Dim buffer(4095) As Byte
                                      Try

@@ -53,7 +53,6 @@ Public Class EmergencyPlayerService
     End Sub
 
     Private Sub StartUnits(baseDir As String)
-
         Dim settings As JObject = JObject.Parse(File.ReadAllText(Path.Combine(baseDir, "settings.json")))
         If settings("EmailSettings") IsNot Nothing Then EmailServerSettings = settings("EmailSettings").ToObject(Of EmailSettings)()
         If settings("GlobalBlackout") IsNot Nothing Then GlobalBlackout = settings("GlobalBlackout").ToObject(Of List(Of AudioBlackOut))()

@@ -1,4 +1,3 @@
-Imports System.Text
 Imports EmergencyPlayer
 
 ''' <summary>
@@ -90,25 +89,16 @@ Public Class JobTests
     <Fact>
     Public Sub OutputSilenceSetsAndClearsTheGpiPin()
         NewDevices(1, 0.8, 440, 3, 0, 0)
-        Dim node As New TcpListener(Net.IPAddress.Loopback, 0)
-        node.Start()
-        Dim port = FreePort()
         Dim unit = UnitSettings(NextPlayerId())
         unit("SilenceTimeout") = 2
         unit("StatusPorts") = JArray.Parse("[{""Port"": 9, ""Pin1"": ""outputsilent""}]")
-        Dim settings = TestHost.Settings(port, unit)
-        settings("Axia") = New JObject From {{"address", "127.0.0.1"}, {"port", CType(node.LocalEndpoint, Net.IPEndPoint).Port}}
+        Dim settings = TestHost.Settings(FreePort(), unit)
+        Dim node = AxiaNode(settings)
         Dim service As New TestService(settings)
         service.Start()
         Try
-            Using nodeSide = node.AcceptTcpClient()
-                Dim received As New StringBuilder
-                Dim buffer(1023) As Byte
-                nodeSide.ReceiveTimeout = 8000
-                While received.ToString().IndexOf("GPI 9 Hxxxx", received.ToString().IndexOf("GPI 9 Lxxxx") + 1) < 0 OrElse Not received.ToString().Contains("GPI 9 Lxxxx")
-                    received.Append(Encoding.ASCII.GetString(buffer, 0, nodeSide.GetStream().Read(buffer, 0, buffer.Length)))
-                End While
-            End Using
+            Dim received = ReadNodeUntil(node, Function(text) text.Contains("GPI 9 Lxxxx") AndAlso text.IndexOf("GPI 9 Hxxxx", text.IndexOf("GPI 9 Lxxxx")) > 0)
+            Assert.True(received.LastIndexOf("GPI 9 Hxxxx") > received.IndexOf("GPI 9 Lxxxx"), "the pin is set, then cleared")
         Finally
             service.Stop()
             node.Stop()

@@ -49,28 +49,20 @@ Public Class StartTests
     <Fact>
     Public Sub ModeChangeSendsTheGpiLineToTheAxiaNode()
         NewDevices(1, 0.5, 440)
-        Dim node As New TcpListener(Net.IPAddress.Loopback, 0)
-        node.Start()
         Dim port = FreePort()
         Dim player = NextPlayerId()
         Dim unit = UnitSettings(player)
         unit("StatusPorts") = JArray.Parse("[{""Port"": 7, ""Pin2"": ""manual""}]")
         Dim settings = TestHost.Settings(port, unit)
-        settings("Axia") = New JObject From {{"address", "127.0.0.1"}, {"port", CType(node.LocalEndpoint, Net.IPEndPoint).Port}}
+        Dim node = AxiaNode(settings)
         Dim service As New TestService(settings)
         service.Start()
         Try
-            Using nodeSide = node.AcceptTcpClient(), client As New LineClient(port)
+            Using client As New LineClient(port)
                 client.SendAndWait("LOGIN", "USER LOGGED IN")
                 client.SendAndWait("SET PLAYER_" & player & ".CONTROL=MANUAL", "MODE=MANUAL")
-                Dim received As New StringBuilder
-                Dim buffer(1023) As Byte
-                nodeSide.ReceiveTimeout = 5000
-                While Not received.ToString().Contains("GPI 7 xLxxx")
-                    received.Append(Encoding.ASCII.GetString(buffer, 0, nodeSide.GetStream().Read(buffer, 0, buffer.Length)))
-                End While
-                Assert.Contains("GPI 7 xLxxx" & vbCrLf, received.ToString())
             End Using
+            Assert.Contains("GPI 7 xLxxx" & vbCrLf, ReadNodeUntil(node, Function(text) text.Contains("GPI 7 xLxxx" & vbCrLf)))
         Finally
             service.Stop()
             node.Stop()

@@ -179,6 +179,31 @@ Public Module TestHost
     End Function
 
     ''' <summary>
+    ''' A listener standing in for the Axia node, named in settings as the node to send to.
+    ''' </summary>
+    Public Function AxiaNode(settings As JObject) As TcpListener
+        Dim node As New TcpListener(Net.IPAddress.Loopback, 0)
+        node.Start()
+        settings("Axia") = New JObject From {{"address", "127.0.0.1"}, {"port", CType(node.LocalEndpoint, Net.IPEndPoint).Port}}
+        Return node
+    End Function
+
+    ''' <summary>
+    ''' Reads what the node's one connection gets until done says it is enough (or times out).
+    ''' </summary>
+    Public Function ReadNodeUntil(node As TcpListener, done As Func(Of String, Boolean)) As String
+        Dim received As New System.Text.StringBuilder
+        Dim buffer(1023) As Byte
+        Using connection = node.AcceptTcpClient()
+            connection.ReceiveTimeout = 8000
+            While Not done(received.ToString())
+                received.Append(System.Text.Encoding.ASCII.GetString(buffer, 0, connection.GetStream().Read(buffer, 0, buffer.Length)))
+            End While
+        End Using
+        Return received.ToString()
+    End Function
+
+    ''' <summary>
     ''' The peaks of the playback file in 100 ms windows, read while the device may still write it.
     ''' </summary>
     Public Function OutputPeaks(file As String) As List(Of Single)

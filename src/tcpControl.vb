@@ -47,8 +47,10 @@ Public Class tcpControl
 
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString()
-        AllConnectedClients.Add(_clientIP, Me)
-        AllConnectedClientList.Add(Me)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Add(_clientIP, Me)
+            AllConnectedClientList.Add(Me)
+        End SyncLock
         whoConnected = _clientIP
         whologgedin = False
     End Sub
@@ -79,18 +81,24 @@ Public Class tcpControl
             End If
             Dim bytesRead As Integer
             SyncLock _client.GetStream
-                bytesRead = _client.GetStream.EndRead(ar)
+                Try
+                    bytesRead = _client.GetStream.EndRead(ar)
+                Catch ex As System.IO.IOException
+                    ' A failed read, such as a reset connection, ends the client as a closed one does.
+                End Try
             End SyncLock
             If bytesRead < 1 Then
                 _client.Close()
-                AllConnectedClients.Remove(_clientIP)
-                whoDisconnected = _clientIP
-                For j = 0 To AllConnectedClientList.Count - 1
-                    If AllConnectedClientList.Item(j)._clientIP = _clientIP Then
-                        AllConnectedClientList.RemoveAt(j)
-                        Exit For
-                    End If
-                Next
+                SyncLock AllConnectedClientList
+                    AllConnectedClients.Remove(_clientIP)
+                    whoDisconnected = _clientIP
+                    For j = 0 To AllConnectedClientList.Count - 1
+                        If AllConnectedClientList.Item(j)._clientIP = _clientIP Then
+                            AllConnectedClientList.RemoveAt(j)
+                            Exit For
+                        End If
+                    Next
+                End SyncLock
                 _clientIP = Nothing
                 RaiseEvent whodiscon(whoDisconnected)
                 Dim port_info = New JArray From {
@@ -139,7 +147,7 @@ Public Class tcpControl
             SyncLock _client.GetStream
 
                 Dim stream As NetworkStream = _client.GetStream()
-                Dim msg As Byte() = System.Text.Encoding.ASCII.GetBytes(message)
+                Dim msg As Byte() = System.Text.Encoding.UTF8.GetBytes(message)
                 If _client.Connected Then
                     log.Info("[TCP CONTROL TX] - " + _client.Client.RemoteEndPoint.ToString() + " - " + System.Text.Encoding.UTF8.GetString(msg, 0, msg.Length))
                     stream.Write(msg, 0, msg.Length)
@@ -161,14 +169,15 @@ Public Class tcpControl
 
             Try
                 client._client.Close()
-                AllConnectedClients.Remove(client)
-                whoDisconnected = _clientIP
+                AllConnectedClients.Remove(client._clientIP)
+                whoDisconnected = client._clientIP
                 RaiseEvent whodiscon(whoDisconnected)
             Catch ex As Exception
 
             End Try
 
         Next
+        AllConnectedClientList.Clear()
     End Sub
 
     ''' <summary>
@@ -184,7 +193,7 @@ Public Class tcpControl
                 client._client.Close()
                 AllConnectedClients.Remove(ip & ":" & port)
                 AllConnectedClientList.RemoveAt(I)
-                whoDisconnected = _clientIP
+                whoDisconnected = ip & ":" & port
                 RaiseEvent whodiscon(whoDisconnected)
                 Exit For
             End If
@@ -216,7 +225,7 @@ Public Class tcpControl
                         If sid_to_use IsNot Nothing Then
                             If sid_to_use.contains(stn) Then
                                 Dim stream As NetworkStream = client.GetStream()
-                                Dim str2 As Byte() = System.Text.Encoding.ASCII.GetBytes(msg)
+                                Dim str2 As Byte() = System.Text.Encoding.UTF8.GetBytes(msg)
 
                                 reef_client.log.Info("[TCP CONTROL TX] - " + reef_client._client.Client.RemoteEndPoint.ToString() + " - " + System.Text.Encoding.UTF8.GetString(str2, 0, str2.Length))
                                 stream.Write(str2, 0, str2.Length)
@@ -234,7 +243,7 @@ Public Class tcpControl
 
                     If (client.Connected) Then
                         Dim stream As NetworkStream = client.GetStream()
-                        Dim str2 As Byte() = System.Text.Encoding.ASCII.GetBytes(msg)
+                        Dim str2 As Byte() = System.Text.Encoding.UTF8.GetBytes(msg)
 
                         stream.Write(str2, 0, str2.Length)
                         stream.Flush()
@@ -264,14 +273,16 @@ Public Class tcpControl
 
                 If sArray(0) = "" Then
                 ElseIf sArray(0) = "LOGIN" Then
-                    whologgedin = True
-
-                    SendMessage("USER LOGGED IN" & vbCrLf)
-
                     If sArray.Count > 1 Then
                         If sArray(1) = "user" Then
                             whologgedin = True
                         End If
+                    End If
+
+                    If whologgedin = True Then
+                        SendMessage("USER LOGGED IN" & vbCrLf)
+                    Else
+                        SendMessage("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf)
                     End If
 
 

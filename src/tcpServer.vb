@@ -68,6 +68,7 @@ Public Class tcpServer
             listener.Start()
         Catch ex As Exception
             log.Error("[TCP CONTROL] Listener Start Port Failure - " & ex.ToString)
+            listenbool = False
             RaiseEvent RaiseFailure(port)
         End Try
         Try

@@ -13,7 +13,7 @@ Public Class ControlTests
         service.Start()
         Try
             Using operatorClient As New LineClient(port), listener As New LineClient(port)
-                Assert.Contains("USER LOGGED IN", operatorClient.SendAndWait("LOGIN", "USER LOGGED IN"))
+                Assert.Contains("USER LOGGED IN", operatorClient.SendAndWait("LOGIN user", "USER LOGGED IN"))
                 Dim units = operatorClient.SendAndWait("GET EmergencyPlayerUnits", "END")
                 Assert.Contains("ID=" & first & " NAME=Studio A", units)
                 Assert.Contains("ID=" & second & " NAME=Studio B", units)
@@ -40,12 +40,38 @@ Public Class ControlTests
             Using client As New LineClient(port)
                 Assert.Contains("ERROR IN COMMAND - NOT LOGGED IN", client.SendAndWait("SET PLAYER_" & player & ".PLAYERMODE=MANUAL", "ERROR"))
                 Assert.Equal(EmergencyPlayerMode.Mode.AUTO, service.Units(0).PlayerMode)
-                client.SendAndWait("LOGIN", "USER LOGGED IN")
+                Assert.Contains("ERROR IN COMMAND - NOT LOGGED IN", client.SendAndWait("LOGIN", "ERROR"))
+                Assert.Contains("ERROR IN COMMAND - NOT LOGGED IN", client.SendAndWait("SET PLAYER_" & player & ".PLAYERMODE=MANUAL", "ERROR"))
+                client.SendAndWait("LOGIN user", "USER LOGGED IN")
                 Assert.Contains("ERROR IN COMMAND", client.SendAndWait("PLAY NOW", "ERROR"))
                 Assert.Contains("ERROR IN COMMAND", client.SendAndWait("SET PLAYER_999.PLAYERMODE=MANUAL", "ERROR"))
                 Assert.Contains("ERROR IN COMMAND", client.SendAndWait("SET PLAYER_" & player & ".PLAYERMODE=SOMETIMES", "ERROR"))
             End Using
         Finally
+            service.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PurgedClientsLeaveTheSharedListsAndAreReportedByTheirOwnAddress()
+        NewDevices(1, 0.5, 440)
+        Dim port = FreePort()
+        Dim service As New TestService(Settings(port, UnitSettings(NextPlayerId())))
+        service.Start()
+        Dim reported As New List(Of String)
+        Dim onDisconnect As tcpControl.whodisconEventHandler = Sub(who) reported.Add(who)
+        AddHandler tcpControl.whodiscon, onDisconnect
+        Try
+            Using first As New LineClient(port), second As New LineClient(port)
+                Assert.True(WaitUntil(Function() tcpControl.AllConnectedClientList.Count = 2, 5))
+                Dim names = tcpControl.AllConnectedClientList.Select(Function(c) c.whoConnected).ToList()
+                tcpControl.AllConnectedClientList(0).purgeConnected4010Client()
+                Assert.Equal(0, tcpControl.AllConnectedClients.Count)
+                Assert.Empty(tcpControl.AllConnectedClientList)
+                Assert.Equal(names, reported)
+            End Using
+        Finally
+            RemoveHandler tcpControl.whodiscon, onDisconnect
             service.Stop()
         End Try
     End Sub

@@ -18,7 +18,7 @@ Public Class JobTests
         Dim unit = service.Units(0)
         Try
             Using client As New LineClient(port)
-                client.SendAndWait("LOGIN", "USER LOGGED IN")
+                client.SendAndWait("LOGIN user", "USER LOGGED IN")
                 Assert.Contains("ERROR IN COMMAND", client.SendAndWait("SET PLAYER_" & player & ".CONTROL=STOP", "ERROR"))
                 client.SendAndWait("SET PLAYER_" & player & ".CONTROL=MANUAL", "MANUAL_LIVE")
                 client.SendAndWait("SET PLAYER_" & player & ".CONTROL=PLAY", "PLAYERSTATE=MANUAL_PLAY")

@@ -21,7 +21,7 @@ Public Class MendTests
         service.Start()
         Try
             Using client As New LineClient(port)
-                client.SendAndWait("LOGIN", "USER LOGGED IN")
+                client.SendAndWait("LOGIN user", "USER LOGGED IN")
                 client.SendAndWait("SET PLAYER_" & player & ".CONTROL=MANUAL", "MANUAL_LIVE")
                 client.SendAndWait("SET PLAYER_" & player & ".CONTROL=PLAY", "MANUAL_PLAY")
             End Using
@@ -47,7 +47,7 @@ Public Class MendTests
         service.Start()
         Try
             Using client As New LineClient(port)
-                client.SendAndWait("LOGIN", "USER LOGGED IN")
+                client.SendAndWait("LOGIN user", "USER LOGGED IN")
                 Assert.Contains("STATUS TCPCONTROLPORT " & second & " DELETED", client.SendAndWait("DEL PLAYER_" & player & ".TCPCONTROLPORT=" & second, "TCPCONTROLPORT"))
                 Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", second))
                 Assert.Contains("STATUS TCPCONTROLPORT " & unused & " DEL FAILED", client.SendAndWait("DEL PLAYER_" & player & ".TCPCONTROLPORT=" & unused, "TCPCONTROLPORT"))

@@ -59,7 +59,7 @@ Public Class StartTests
         service.Start()
         Try
             Using client As New LineClient(port)
-                client.SendAndWait("LOGIN", "USER LOGGED IN")
+                client.SendAndWait("LOGIN user", "USER LOGGED IN")
                 client.SendAndWait("SET PLAYER_" & player & ".CONTROL=MANUAL", "MODE=MANUAL")
             End Using
             Assert.Contains("GPI 7 xLxxx" & vbCrLf, ReadNodeUntil(node, Function(text) text.Contains("GPI 7 xLxxx" & vbCrLf)))
@@ -84,7 +84,7 @@ Public Class StartTests
         service.Start()
         Try
             Using client As New LineClient(port)
-                client.SendAndWait("LOGIN", "USER LOGGED IN")
+                client.SendAndWait("LOGIN user", "USER LOGGED IN")
                 client.Send("SET PLAYER_" & player & ".PLAYERMODE=MANUAL")
             End Using
             Dim mail = ReceiveMail(smtp)

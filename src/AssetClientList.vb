@@ -36,17 +36,23 @@ Public Class AssetClientList
     ''' </summary>
     Public Sub sendListUpdate()
         sendListtimer.Stop()
-        For i = 0 To MyList.Count - 1
-            For j = 0 To MyList(i).subscribtionList.Count - 1
-                ' Each subscription pairs a local unit, whose list is sent, with the remote unit
-                ' that receives it.
-                Dim list As audioAssetList = units.Find(Function(xx) xx.EmergencyPlayerUnitGuid = MyList(i).subscribtionList(j).localunit).EmergencyPlayList
-                Dim listUpdate = New With {.assets = list, .id = MyList(i).subscribtionList(j).localunit, .remote = MyList(i).subscribtionList(j).remoteunit}
-                logger.Info("Sending List Update to LocalUnit: " & MyList(i).subscribtionList(j).localunit & " RemoteUnit: " & MyList(i).subscribtionList(j).remoteunit)
+        SyncLock MyList
+            For i = 0 To MyList.Count - 1
+                For j = 0 To MyList(i).subscribtionList.Count - 1
+                    Try
+                        ' Each subscription pairs a local unit, whose list is sent, with the remote unit
+                        ' that receives it.
+                        Dim list As audioAssetList = units.Find(Function(xx) xx.EmergencyPlayerUnitGuid = MyList(i).subscribtionList(j).localunit).EmergencyPlayList
+                        Dim listUpdate = New With {.assets = list, .id = MyList(i).subscribtionList(j).localunit, .remote = MyList(i).subscribtionList(j).remoteunit}
+                        logger.Info("Sending List Update to LocalUnit: " & MyList(i).subscribtionList(j).localunit & " RemoteUnit: " & MyList(i).subscribtionList(j).remoteunit)
 
-                MyList(i).sendList(listUpdate, MyList(i).subscribtionList(j).remoteunit, MyList(i).subscribtionList(j).localunit)
+                        MyList(i).sendList(listUpdate, MyList(i).subscribtionList(j).remoteunit, MyList(i).subscribtionList(j).localunit)
+                    Catch ex As Exception
+                        logger.Error("Sending List Update to LocalUnit: " & MyList(i).subscribtionList(j).localunit & " failed", ex)
+                    End Try
+                Next
             Next
-        Next
+        End SyncLock
         sendListtimer.Start()
 
     End Sub
@@ -64,11 +70,15 @@ Public Class AssetClientList
                 ' A new client receives every subscribed list at once instead of waiting for the
                 ' timer.
                 For i = 0 To item.subscribtionList.Count - 1
-                    Dim list As audioAssetList = units.Find(Function(xx) xx.EmergencyPlayerUnitGuid = item.subscribtionList(i).localunit).EmergencyPlayList
-                    Dim listUpdate = New With {.assets = list, .id = item.subscribtionList(i).localunit, .remote = item.subscribtionList(i).remoteunit}
-                    logger.Info("Sending List Update to LocalUnit: " & item.subscribtionList(i).localunit & " RemoteUnit: " & item.subscribtionList(i).remoteunit)
+                    Try
+                        Dim list As audioAssetList = units.Find(Function(xx) xx.EmergencyPlayerUnitGuid = item.subscribtionList(i).localunit).EmergencyPlayList
+                        Dim listUpdate = New With {.assets = list, .id = item.subscribtionList(i).localunit, .remote = item.subscribtionList(i).remoteunit}
+                        logger.Info("Sending List Update to LocalUnit: " & item.subscribtionList(i).localunit & " RemoteUnit: " & item.subscribtionList(i).remoteunit)
 
-                    item.sendList(listUpdate, item.subscribtionList(i).remoteunit, item.subscribtionList(i).localunit)
+                        item.sendList(listUpdate, item.subscribtionList(i).remoteunit, item.subscribtionList(i).localunit)
+                    Catch ex As Exception
+                        logger.Error("Sending List Update to LocalUnit: " & item.subscribtionList(i).localunit & " failed", ex)
+                    End Try
                 Next
 
             Else
@@ -79,25 +89,33 @@ Public Class AssetClientList
                     If foundClients(0).subscribtionList.Find(Function(y) (y.localunit = item.subscribtionList(i).localunit And y.remoteunit = item.subscribtionList(i).remoteunit)) Is Nothing Then
 
                         foundClients(0).addNewSub(item.subscribtionList(i))
-                        Dim list As audioAssetList = units.Find(Function(xx) xx.EmergencyPlayerUnitGuid = item.subscribtionList(i).localunit).EmergencyPlayList
-                        Dim listUpdate = New With {.assets = list, .id = item.subscribtionList(i).localunit, .remote = item.subscribtionList(i).remoteunit}
-                        logger.Info("Sending List Update to LocalUnit: " & item.subscribtionList(i).localunit & " RemoteUnit: " & item.subscribtionList(i).remoteunit)
+                        Try
+                            Dim list As audioAssetList = units.Find(Function(xx) xx.EmergencyPlayerUnitGuid = item.subscribtionList(i).localunit).EmergencyPlayList
+                            Dim listUpdate = New With {.assets = list, .id = item.subscribtionList(i).localunit, .remote = item.subscribtionList(i).remoteunit}
+                            logger.Info("Sending List Update to LocalUnit: " & item.subscribtionList(i).localunit & " RemoteUnit: " & item.subscribtionList(i).remoteunit)
 
-                        item.sendList(listUpdate, item.subscribtionList(i).remoteunit, item.subscribtionList(i).localunit)
+                            item.sendList(listUpdate, item.subscribtionList(i).remoteunit, item.subscribtionList(i).localunit)
+                        Catch ex As Exception
+                            logger.Error("Sending List Update to LocalUnit: " & item.subscribtionList(i).localunit & " failed", ex)
+                        End Try
                     End If
                 Next
             End If
         End SyncLock
     End Sub
     ''' <summary>
-    ''' Adds the client without taking the list lock, sending any list or checking for duplicates.
+    ''' Adds the client without sending any list or checking for duplicates.
     ''' </summary>
     Public Sub AddItemNoUpdate(item As assetSyncClient)
-        MyList.Add(item)
+        SyncLock MyList
+            MyList.Add(item)
+        End SyncLock
     End Sub
 
     Public Sub RemoveItem(item As assetSyncClient)
-        MyList.Remove(item)
+        SyncLock MyList
+            MyList.Remove(item)
+        End SyncLock
     End Sub
 
     Public ReadOnly Property count As Integer

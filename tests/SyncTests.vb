@@ -49,8 +49,25 @@ Public Class SyncTests
             Return found
         End Function
 
+        Public Function Count(path As String, Optional contains As String = "") As Integer
+            SyncLock Requests
+                Return Requests.Where(Function(r) r.StartsWith(path) AndAlso r.Contains(contains)).Count()
+            End SyncLock
+        End Function
+
         Public Sub Dispose() Implements IDisposable.Dispose
             listener.Close()
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Runs OnSend once, on the first "Sending List Update" line.
+    ''' </summary>
+    Private Class SendHook
+        Inherits log4net.Appender.AppenderSkeleton
+        Public OnSend As Action
+        Protected Overrides Sub Append(e As log4net.Core.LoggingEvent)
+            If OnSend IsNot Nothing AndAlso e.RenderedMessage.StartsWith("Sending List Update") Then OnSend.Invoke() : OnSend = Nothing
         End Sub
     End Class
 
@@ -94,6 +111,30 @@ Public Class SyncTests
                 Assert.Contains("""remoteunit"":""far-unit""", sync.WaitFor("/assetupdate", "jingle.wav", 25))
                 service.SyncClients.MyList(0).sendAsset(CStr(service.Units(0).EmergencyPlayerUnitGuid), "far-unit", "1", Path.Combine(PlayListFolder(player), "jingle.wav"), "2")
                 sync.WaitFor("/uploadfile?guid=far-unit&type=PlayLists")
+            Finally
+                service.Stop()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ListPassSkipsAMissingUnitAndHoldsTheClientList()
+        NewDevices(1, 0.5, 440)
+        Using sync As New FakeSyncServer
+            Dim settings = SyncSettings(sync, UnitSettings(NextPlayerId()))
+            CType(settings("SyncClients")(0)("subscriptions"), JArray).Insert(0, JObject.Parse("{""localunit"": ""gone"", ""remoteunit"": ""ghost""}"))
+            Dim service As New TestService(settings)
+            service.Start()
+            Try
+                sync.WaitFor("/subscribedassetslist", """remoteunit"":""far-unit""")
+                Dim hook As New SendHook
+                CType(log4net.LogManager.GetRepository(), log4net.Repository.Hierarchy.Hierarchy).Root.AddAppender(hook)
+                Dim peer = service.SyncClients.MyList(0)
+                hook.OnSend = Sub() Tasks.Task.Run(Sub() service.SyncClients.RemoveItem(peer)).Wait(1000)
+                service.SyncClients.sendListUpdate()
+                Assert.True(service.SyncClients.sendListtimer.Enabled)
+                Assert.True(WaitUntil(Function() sync.Count("/subscribedassetslist", "far-unit") = 2, 5))
+                Assert.True(WaitUntil(Function() service.SyncClients.count = 0, 5))
             Finally
                 service.Stop()
             End Try

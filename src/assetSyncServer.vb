@@ -58,7 +58,7 @@ Public Class assetSyncServer
         Me._port = port
         Me.name = name
         Me._address = address
-        Me.secure = secure
+        Me._secure = secure
         If Not id Is Nothing Then
             Me.id = id
         End If
@@ -206,7 +206,7 @@ Public Class assetSyncServer
 
         Try
             Dim jsontest As String = JsonConvert.SerializeObject(New With {
-                .serverid = serverid,
+                .serverid = _serverid,
                 .localunit = thisunit,
                 .remoteunit = thatunit
             })
@@ -302,12 +302,14 @@ Public Class assetSyncServer
             Dim responseBody = Await res2.Content.ReadAsStringAsync()
             Dim jres = CType(JsonConvert.DeserializeObject(responseBody), Newtonsoft.Json.Linq.JArray)
 
-            ' units is appended to and never cleared here, so every successful connect adds the
-            ' server's whole list again.
-            For x As Integer = 0 To jres.Children.Count() - 1
-                units.Add(New EPUnits With {.id = CStr(jres(x)("guid")), .name = CStr(jres(x)("name"))})
-            Next
-        Catch ex As HttpRequestException
+            ' Each successful connect replaces the list with the server's current one.
+            SyncLock units
+                units.Clear()
+                For x As Integer = 0 To jres.Children.Count() - 1
+                    units.Add(New EPUnits With {.id = CStr(jres(x)("guid")), .name = CStr(jres(x)("name"))})
+                Next
+            End SyncLock
+        Catch ex As Exception
             status = False
             logger.Info("Asset Sync Server - [tryConnect] Failed to Establish Connection to " & Me.fullAddress.ToString & " Attemping Retry")
             Execute(AddressOf tryConnect, 10000)

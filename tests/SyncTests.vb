@@ -13,6 +13,7 @@ Public Class SyncTests
         Implements IDisposable
         Public ReadOnly Port As Integer = FreePort()
         Public ReadOnly Requests As New List(Of String)
+        Public UnitsAnswer As String = "[{""guid"": ""remote-1"", ""name"": ""Remote One""}]"
         Private ReadOnly listener As New HttpListener
 
         Public Sub New()
@@ -26,7 +27,7 @@ Public Class SyncTests
                                                 SyncLock Requests
                                                     Requests.Add(context.Request.Url.AbsolutePath & context.Request.Url.Query & " " & body)
                                                 End SyncLock
-                                                Dim answer = If(context.Request.Url.AbsolutePath = "/getunits", "[{""guid"": ""remote-1"", ""name"": ""Remote One""}]", If(context.Request.Url.AbsolutePath = "/sync" OrElse context.Request.Url.AbsolutePath = "/subscribe", "[{""id"": ""remote-1"", ""name"": ""Remote One""}]", "{}"))
+                                                Dim answer = If(context.Request.Url.AbsolutePath = "/getunits", UnitsAnswer, If(context.Request.Url.AbsolutePath = "/sync" OrElse context.Request.Url.AbsolutePath = "/subscribe", "[{""id"": ""remote-1"", ""name"": ""Remote One""}]", "{}"))
                                                 Dim data = Text.Encoding.UTF8.GetBytes(answer)
                                                 context.Response.OutputStream.Write(data, 0, data.Length)
                                                 context.Response.Close()
@@ -70,6 +71,8 @@ Public Class SyncTests
             If OnSend IsNot Nothing AndAlso e.RenderedMessage.StartsWith("Sending List Update") Then OnSend.Invoke() : OnSend = Nothing
         End Sub
     End Class
+
+    Private ReadOnly log As log4net.ILog = log4net.LogManager.GetLogger("SyncTests")
 
     Private Function SyncSettings(sync As FakeSyncServer, unit As JObject) As JObject
         Dim settings = TestHost.Settings(FreePort(), unit)
@@ -138,6 +141,34 @@ Public Class SyncTests
             Finally
                 service.Stop()
             End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ServerRetriesABadUnitListAndKeepsOneListOnReconnect()
+        Using sync As New FakeSyncServer With {.UnitsAnswer = "{}"}, other As New FakeSyncServer With {.UnitsAnswer = "[{""guid"": ""remote-2""}]"}
+            Dim server As New assetSyncServer("sync", False, "127.0.0.1", sync.Port, "srv-1", log, New List(Of EmergencyPlayerUnit))
+            sync.WaitFor("/getunits")
+            sync.UnitsAnswer = "[{""guid"": ""remote-1""}]"
+            Assert.True(WaitUntil(Function() server.units.Count = 1, 15))
+            server.port = CStr(other.Port)
+            Assert.True(WaitUntil(Function() server.units.Exists(Function(u) u.id = "remote-2"), 5))
+            Assert.Equal(1, server.units.Count)
+            server.heartBeattimer.Stop()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SecureServerConnectsOnceWithItsId()
+        Dim memory As New log4net.Appender.MemoryAppender
+        log4net.Config.BasicConfigurator.Configure(memory)
+        Using sync As New FakeSyncServer
+            Dim server As New assetSyncServer("sync", True, "127.0.0.1", sync.Port, "srv-1", log, New List(Of EmergencyPlayerUnit))
+            Dim attempts = memory.GetEvents().Count(Function(e) e.RenderedMessage.Contains("[tryConnect] Attempting"))
+            server._secure = False
+            Assert.Equal(1, attempts)
+            sync.WaitFor("/sync", """serverid"":""srv-1""", 15)
+            server.heartBeattimer.Stop()
         End Using
     End Sub
 End Class

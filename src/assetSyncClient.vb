@@ -168,7 +168,7 @@ Public Class assetSyncClient
 
                     ' Type 0 uploads the sidecar JSON instead of the asset itself, for example
                     ' "clip.mp4" gives "clip.json".
-                    Dim jsonFilename As String = FI.FullName.Replace(FI.Extension, ".json")
+                    Dim jsonFilename As String = IO.Path.ChangeExtension(FI.FullName, ".json")
 
                     ' If the sidecar is missing, nothing is sent and nothing is logged.
                     If IO.File.Exists(jsonFilename) Then
@@ -218,8 +218,8 @@ Public Class assetSyncClient
     End Sub
 
     ''' <summary>
-    ''' Only an HttpRequestException schedules a retry, every 10 seconds, until one succeeds. Any
-    ''' other exception propagates out of this Async Sub, and no retry is scheduled.
+    ''' A failure, a timed-out request included, schedules a retry, every 10 seconds, until one
+    ''' succeeds.
     ''' </summary>
     Async Sub tryConnect()
         Try
@@ -233,7 +233,7 @@ Public Class assetSyncClient
             heartBeatCounter = 0
             status = True
             lastUpdate = DateTime.Now
-        Catch ex As HttpRequestException
+        Catch ex As Exception
             status = False
             logger.Info("Asset Sync Client - [tryConnect] Failed to Establish Connection to " & Me.fullAddress & " Attemping Retry")
             ' Not awaited, so the catch returns at once and the retry runs after the delay.

@@ -14,6 +14,8 @@ Public Class SyncTests
         Public ReadOnly Port As Integer = FreePort()
         Public ReadOnly Requests As New List(Of String)
         Public UnitsAnswer As String = "[{""guid"": ""remote-1"", ""name"": ""Remote One""}]"
+        ''' <summary>Leaves the next /sync unanswered.</summary>
+        Public Hold As Boolean
         Private ReadOnly listener As New HttpListener
 
         Public Sub New()
@@ -27,6 +29,7 @@ Public Class SyncTests
                                                 SyncLock Requests
                                                     Requests.Add(context.Request.Url.AbsolutePath & context.Request.Url.Query & " " & body)
                                                 End SyncLock
+                                                If Hold AndAlso context.Request.Url.AbsolutePath = "/sync" Then Hold = False : Continue While
                                                 Dim answer = If(context.Request.Url.AbsolutePath = "/getunits", UnitsAnswer, If(context.Request.Url.AbsolutePath = "/sync" OrElse context.Request.Url.AbsolutePath = "/subscribe", "[{""id"": ""remote-1"", ""name"": ""Remote One""}]", "{}"))
                                                 Dim data = Text.Encoding.UTF8.GetBytes(answer)
                                                 context.Response.OutputStream.Write(data, 0, data.Length)
@@ -169,6 +172,17 @@ Public Class SyncTests
             Assert.Equal(1, attempts)
             sync.WaitFor("/sync", """serverid"":""srv-1""", 15)
             server.heartBeattimer.Stop()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClientRetriesAfterATimedOutConnect()
+        Using sync As New FakeSyncServer With {.Hold = True}
+            Dim client As New assetSyncClient("peer", False, "127.0.0.1", sync.Port, "srv-1", log, "peer-1")
+            sync.WaitFor("/sync")
+            client.client.CancelPendingRequests()
+            Assert.True(WaitUntil(Function() sync.Count("/sync") = 2, 15))
+            client.heartBeattimer.Stop()
         End Using
     End Sub
 End Class

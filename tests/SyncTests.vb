@@ -13,6 +13,9 @@ Public Class SyncTests
         Implements IDisposable
         Public ReadOnly Port As Integer = FreePort()
         Public ReadOnly Requests As New List(Of String)
+        Public UnitsAnswer As String = "[{""guid"": ""remote-1"", ""name"": ""Remote One""}]"
+        ''' <summary>Leaves the next /sync unanswered.</summary>
+        Public Hold As Boolean
         Private ReadOnly listener As New HttpListener
 
         Public Sub New()
@@ -26,7 +29,8 @@ Public Class SyncTests
                                                 SyncLock Requests
                                                     Requests.Add(context.Request.Url.AbsolutePath & context.Request.Url.Query & " " & body)
                                                 End SyncLock
-                                                Dim answer = If(context.Request.Url.AbsolutePath = "/getunits", "[{""guid"": ""remote-1"", ""name"": ""Remote One""}]", If(context.Request.Url.AbsolutePath = "/sync" OrElse context.Request.Url.AbsolutePath = "/subscribe", "[{""id"": ""remote-1"", ""name"": ""Remote One""}]", "{}"))
+                                                If Hold AndAlso context.Request.Url.AbsolutePath = "/sync" Then Hold = False : Continue While
+                                                Dim answer = If(context.Request.Url.AbsolutePath = "/getunits", UnitsAnswer, If(context.Request.Url.AbsolutePath = "/sync" OrElse context.Request.Url.AbsolutePath = "/subscribe", "[{""id"": ""remote-1"", ""name"": ""Remote One""}]", "{}"))
                                                 Dim data = Text.Encoding.UTF8.GetBytes(answer)
                                                 context.Response.OutputStream.Write(data, 0, data.Length)
                                                 context.Response.Close()
@@ -49,10 +53,29 @@ Public Class SyncTests
             Return found
         End Function
 
+        Public Function Count(path As String, Optional contains As String = "") As Integer
+            SyncLock Requests
+                Return Requests.Where(Function(r) r.StartsWith(path) AndAlso r.Contains(contains)).Count()
+            End SyncLock
+        End Function
+
         Public Sub Dispose() Implements IDisposable.Dispose
             listener.Close()
         End Sub
     End Class
+
+    ''' <summary>
+    ''' Runs OnSend once, on the first "Sending List Update" line.
+    ''' </summary>
+    Private Class SendHook
+        Inherits log4net.Appender.AppenderSkeleton
+        Public OnSend As Action
+        Protected Overrides Sub Append(e As log4net.Core.LoggingEvent)
+            If OnSend IsNot Nothing AndAlso e.RenderedMessage.StartsWith("Sending List Update") Then OnSend.Invoke() : OnSend = Nothing
+        End Sub
+    End Class
+
+    Private ReadOnly log As log4net.ILog = log4net.LogManager.GetLogger("SyncTests")
 
     Private Function SyncSettings(sync As FakeSyncServer, unit As JObject) As JObject
         Dim settings = TestHost.Settings(FreePort(), unit)
@@ -97,6 +120,69 @@ Public Class SyncTests
             Finally
                 service.Stop()
             End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ListPassSkipsAMissingUnitAndHoldsTheClientList()
+        NewDevices(1, 0.5, 440)
+        Using sync As New FakeSyncServer
+            Dim settings = SyncSettings(sync, UnitSettings(NextPlayerId()))
+            CType(settings("SyncClients")(0)("subscriptions"), JArray).Insert(0, JObject.Parse("{""localunit"": ""gone"", ""remoteunit"": ""ghost""}"))
+            Dim service As New TestService(settings)
+            service.Start()
+            Try
+                sync.WaitFor("/subscribedassetslist", """remoteunit"":""far-unit""")
+                Dim hook As New SendHook
+                CType(log4net.LogManager.GetRepository(), log4net.Repository.Hierarchy.Hierarchy).Root.AddAppender(hook)
+                Dim peer = service.SyncClients.MyList(0)
+                hook.OnSend = Sub() Tasks.Task.Run(Sub() service.SyncClients.RemoveItem(peer)).Wait(1000)
+                service.SyncClients.sendListUpdate()
+                Assert.True(service.SyncClients.sendListtimer.Enabled)
+                Assert.True(WaitUntil(Function() sync.Count("/subscribedassetslist", "far-unit") = 2, 5))
+                Assert.True(WaitUntil(Function() service.SyncClients.count = 0, 5))
+            Finally
+                service.Stop()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ServerRetriesABadUnitListAndKeepsOneListOnReconnect()
+        Using sync As New FakeSyncServer With {.UnitsAnswer = "{}"}, other As New FakeSyncServer With {.UnitsAnswer = "[{""guid"": ""remote-2""}]"}
+            Dim server As New assetSyncServer("sync", False, "127.0.0.1", sync.Port, "srv-1", log, New List(Of EmergencyPlayerUnit))
+            sync.WaitFor("/getunits")
+            sync.UnitsAnswer = "[{""guid"": ""remote-1""}]"
+            Assert.True(WaitUntil(Function() server.units.Count = 1, 15))
+            server.port = CStr(other.Port)
+            Assert.True(WaitUntil(Function() server.units.Exists(Function(u) u.id = "remote-2"), 5))
+            Assert.Equal(1, server.units.Count)
+            server.heartBeattimer.Stop()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SecureServerConnectsOnceWithItsId()
+        Dim memory As New log4net.Appender.MemoryAppender
+        log4net.Config.BasicConfigurator.Configure(memory)
+        Using sync As New FakeSyncServer
+            Dim server As New assetSyncServer("sync", True, "127.0.0.1", sync.Port, "srv-1", log, New List(Of EmergencyPlayerUnit))
+            Dim attempts = memory.GetEvents().Count(Function(e) e.RenderedMessage.Contains("[tryConnect] Attempting"))
+            server._secure = False
+            Assert.Equal(1, attempts)
+            sync.WaitFor("/sync", """serverid"":""srv-1""", 15)
+            server.heartBeattimer.Stop()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClientRetriesAfterATimedOutConnect()
+        Using sync As New FakeSyncServer With {.Hold = True}
+            Dim client As New assetSyncClient("peer", False, "127.0.0.1", sync.Port, "srv-1", log, "peer-1")
+            sync.WaitFor("/sync")
+            client.client.CancelPendingRequests()
+            Assert.True(WaitUntil(Function() sync.Count("/sync") = 2, 15))
+            client.heartBeattimer.Stop()
         End Using
     End Sub
 End Class

@@ -84,12 +84,12 @@ Public Class DelayBuffer
         Dim circularcount As Integer = circularBuffer.Count
 
         If circularcount <= toadv Then
-            circularBuffer.Advance(circularcount - msoffset)
+            circularBuffer.Advance(Math.Max(0, circularcount - msoffset))
         Else
             If _timems = _sizems Then
-                circularBuffer.Advance(circularcount - msoffset)
+                circularBuffer.Advance(Math.Max(0, circularcount - msoffset))
             Else
-                circularBuffer.Advance(CInt(_timems * (waveformat.AverageBytesPerSecond / 1000) - msoffset))
+                circularBuffer.Advance(Math.Max(0, CInt(_timems * (waveformat.AverageBytesPerSecond / 1000) - msoffset)))
             End If
 
         End If

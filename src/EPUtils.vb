@@ -301,7 +301,7 @@ Public Class AxiaStatus
     ''' Entries follow the declaration order of Status, so the entry at index n describes the Status
     ''' whose value is n.
     ''' </summary>
-    Public Shared description() As String = {"none", "auto", "manual", "input silent", "output silent", "both silent", "blackout active", "playeractive", "player stopped"}
+    Public Shared description() As String = {"none", "auto", "manual", "input silent", "output silent", "both silent", "blackout active", "playeractive", "player stopped", "audio event active"}
 
     Public _port As Integer = 0
     Public Property Port() As Integer

@@ -817,7 +817,14 @@ Public Class EmergencyPlayerUnit
             Return _waveoutDeviceID
         End Get
         Set(value As String)
-            WaveOutDevice = value
+            ' In WASAPI mode the value is the stored endpoint ID, not an index: its index is looked
+            ' up among the render endpoints.
+            If _waveOutputMode = WaveOutputMode.WASAPI Then
+                _waveoutDeviceID = value
+                LoadWaveOutDevices()
+            Else
+                WaveOutDevice = value
+            End If
 
         End Set
     End Property
@@ -849,7 +856,8 @@ Public Class EmergencyPlayerUnit
 
         CheckFolders()
 
-        Dim loadTimer As New System.Timers.Timer()
+        ' Timer1, so that StopUnit stops it.
+        Dim loadTimer As System.Timers.Timer = Timer1
 
         AddHandler EmergencyPlayList.listChanged, Sub(sender As Object, args As assetEventArg) RaiseEvent updateAudioAsset(EmergencyPlayerUnitGuid, sender, args)
         AddHandler syncAssetSettings.reSyncRequired, Sub()
@@ -896,6 +904,10 @@ Public Class EmergencyPlayerUnit
         axiagpiotimer.Dispose()
         Timer1.Stop()
         Timer1.Dispose()
+        audioCheckTimer.Stop()
+        audioCheckTimer.Dispose()
+        AudioAnalyseTimer.Stop()
+        AudioAnalyseTimer.Dispose()
         waveWriter.Shutdown()
         CleanupDevices()
         CleanUpDataServer()
@@ -953,29 +965,32 @@ Public Class EmergencyPlayerUnit
         Next
     End Sub
     ''' <summary>
-    ''' The timer is stopped during the scan so that scans never overlap.
+    ''' The timer is stopped during the scan so that scans never overlap, and restarted in Finally,
+    ''' so a missing PlayLists folder or a failed scan does not end scanning.
     ''' </summary>
     Private Sub ScanAndProcessDirectory()
         AudioAnalyseTimer.Stop()
-
-        Dim playlistsRoot As String = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "PlayLists")
-        If Not Directory.Exists(playlistsRoot) Then
-            EmergencyPlayer.logger.Debug($"[{Me.EmergencyPlayerUnitName}] PlayLists directory does not exist: {playlistsRoot}")
-            Return
-        End If
-
-        ' The pattern has no wildcard, so at most this player's own folder is returned.
-        Dim playerFolders As String() = Directory.GetDirectories(playlistsRoot, "Player_" & playerid)
-        For Each playerFolder As String In playerFolders
-            If System.IO.Path.GetFileName(playerFolder).ToLower() = "_temp" Then
-                EmergencyPlayer.logger.Debug($"[{Me.EmergencyPlayerUnitName}] Skipping _temp folder: {playerFolder}")
-                Continue For
+        Try
+            Dim playlistsRoot As String = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "PlayLists")
+            If Not Directory.Exists(playlistsRoot) Then
+                EmergencyPlayer.logger.Debug($"[{Me.EmergencyPlayerUnitName}] PlayLists directory does not exist: {playlistsRoot}")
+                Return
             End If
 
-            EmergencyPlayer.logger.Debug($"[{Me.EmergencyPlayerUnitName}] Scanning folder: {playerFolder}")
-            ProcessAudioFiles(playerFolder)
-        Next
-        AudioAnalyseTimer.Start()
+            ' The pattern has no wildcard, so at most this player's own folder is returned.
+            Dim playerFolders As String() = Directory.GetDirectories(playlistsRoot, "Player_" & playerid)
+            For Each playerFolder As String In playerFolders
+                If System.IO.Path.GetFileName(playerFolder).ToLower() = "_temp" Then
+                    EmergencyPlayer.logger.Debug($"[{Me.EmergencyPlayerUnitName}] Skipping _temp folder: {playerFolder}")
+                    Continue For
+                End If
+
+                EmergencyPlayer.logger.Debug($"[{Me.EmergencyPlayerUnitName}] Scanning folder: {playerFolder}")
+                ProcessAudioFiles(playerFolder)
+            Next
+        Finally
+            AudioAnalyseTimer.Start()
+        End Try
     End Sub
     Private Sub ProcessAudioFiles(ByVal folderPath As String)
         Dim supportedExtensions As String() = {".wav", ".mp3", ".flac"}
@@ -2144,7 +2159,7 @@ Public Class EmergencyPlayerUnit
 
 
     End Sub
-    Private Sub LoadEmergencyPlayer(Optional ByVal prev As Boolean = False)
+    Private Sub LoadEmergencyPlayer(Optional ByVal prev As Boolean = False, Optional ByVal tries As Integer = 1)
         If EmergencyPlayList.count = 0 Then
             logger.Warn("Player_" & playerid & " Emergency playlist is empty. Cannot load emergency player.")
             Return
@@ -2205,10 +2220,11 @@ Public Class EmergencyPlayerUnit
                 Dim asset As New FileInfo(_track)
                 nowPlaying = asset
                 RaiseEvent updateNowPlaying(EmergencyPlayerUnitGuid, asset.Name, asset.Extension)
-            Else
+            ElseIf tries < EmergencyPlayList.count Then
                 logger.warn("Player_" & playerid & " Failed to create reader stream for track: " & _track & ". Retrying...")
-                ' The retry asks for the next track, even when the previous one was requested.
-                LoadEmergencyPlayer() ' Optional: Retry
+                ' The retry asks for the next track, even when the previous one was requested. It
+                ' gives up after as many tries as the playlist holds tracks.
+                LoadEmergencyPlayer(False, tries + 1) ' Optional: Retry
             End If
         Catch ex As Exception
             logger.Error("Player_" & playerid & " Exception occurred in LoadEmergencyPlayer: " & ex.Message, ex)

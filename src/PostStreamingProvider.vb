@@ -25,8 +25,8 @@ Public Class PostStreamingProvider
     ''' </summary>
     Public Function Read(buffer As Byte(), offset As Integer, count As Integer) As Integer Implements IWaveProvider.Read
         Dim bytesRead As Integer = sourceProvider.Read(buffer, offset, count)
-        ' Raise the DataAvailable event with the bytes read and the count
-        RaiseEvent DataAvailable(Me, New WaveInEventArgs(buffer, count))
+        ' Raise the DataAvailable event with the bytes read, starting at offset
+        RaiseEvent DataAvailable(Me, New WaveInEventArgs(If(offset = 0, buffer, buffer.Skip(offset).ToArray()), bytesRead))
 
         Return bytesRead
     End Function

@@ -23,9 +23,9 @@ Public Class mixerInput
 
     Public Sub New(mixerInput As IWaveProvider, input_type As inputType)
         _sampleprovider = ConvertWaveProviderIntoSampleProvider(mixerInput)
-        ' This format comes from the wave source, not the converted provider. WaveFormat reports
-        ' the source encoding while Read returns float samples.
-        _waveformat = mixerInput.WaveFormat
+        ' The format comes from the converted provider, so WaveFormat reports the float samples
+        ' that Read returns.
+        _waveformat = _sampleprovider.WaveFormat
         assettype = input_type
     End Sub
     Public ReadOnly Property WaveFormat As WaveFormat Implements ISampleProvider.WaveFormat

@@ -41,6 +41,27 @@ Public Class JobTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PlayWithOnlyUnreadableFilesKeepsTheUnitAnswering()
+        NewDevices(1, 0.8, 440)
+        Dim port = FreePort()
+        Dim player = NextPlayerId()
+        Dim service As New TestService(Settings(port, UnitSettings(player)))
+        Directory.CreateDirectory(PlayListFolder(player))
+        File.WriteAllText(Path.Combine(PlayListFolder(player), "broken.wav"), "not a wave file")
+        service.Start()
+        Try
+            Using client As New LineClient(port)
+                client.SendAndWait("LOGIN user", "USER LOGGED IN")
+                client.SendAndWait("SET PLAYER_" & player & ".CONTROL=MANUAL", "MANUAL_LIVE")
+                client.SendAndWait("SET PLAYER_" & player & ".CONTROL=PLAY", "MANUAL_PLAY")
+                Assert.Contains("NAME=Unit" & player, client.SendAndWait("GET EmergencyPlayerUnits", "END", 30))
+            End Using
+        Finally
+            service.Stop()
+        End Try
+    End Sub
+
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
@@ -130,6 +151,11 @@ Public Class JobTests
             File.Delete(mp3)
             Assert.True(WaitUntil(Function() playlist.count = 1, 15), "the deleted file leaves the playlist")
             Assert.Equal(Path.GetFullPath(wav), playlist.getTrack(0))
+            ' A scan that finds no PlayLists folder leaves scanning on for when it is back.
+            Directory.Delete(Path.Combine(BaseDir, "PlayLists"), True)
+            Thread.Sleep(11000)
+            WriteWav(Path.Combine(PlayListFolder(player), "back.wav"), 22050, 1, 0.5, 300)
+            Assert.True(WaitUntil(Function() playlist.count = 1 AndAlso playlist.getTrack(0).EndsWith("back.wav"), 15), "the scan goes on")
         Finally
             service.Stop()
         End Try

@@ -2,14 +2,19 @@ Imports System.Text
 Imports EmergencyPlayer
 
 ''' <summary>
-''' The service's start and what it joins: units, control ports, the Axia node and mail.
+''' The service's start and what it joins: units, control ports, the Axia node and mail, and the
+''' audio chain the units build (delay buffer, mixer inputs, output tap).
 ''' </summary>
 Public Class StartTests
     <Fact>
     Public Sub StartServesBothUnitsAndStopFreesThePort()
         NewDevices(1, 0.5, 440)
         Dim port = FreePort()
-        Dim service As New TestService(Settings(port, UnitSettings(NextPlayerId(), "North"), UnitSettings(NextPlayerId(), "South")))
+        ' An audio event due after the stop: the stopped unit's timers must not start it.
+        Dim due = Date.Now.AddSeconds(4)
+        Dim north = UnitSettings(NextPlayerId(), "North")
+        north("AudioPlayEvent") = JArray.Parse("[{""Name"": ""News"", ""StartTime"": """ & due.ToString("s") & """, ""EndTime"": """ & due.AddHours(1).ToString("s") & """}]")
+        Dim service As New TestService(Settings(port, north, UnitSettings(NextPlayerId(), "South")))
         service.Start()
         Using client As New LineClient(port)
             Dim units = client.SendAndWait("GET EmergencyPlayerUnits", "END")
@@ -18,6 +23,56 @@ Public Class StartTests
         End Using
         service.Stop()
         Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", port))
+        WaitUntil(Function() Date.Now > due.AddSeconds(1.5), 10)
+        Assert.Equal(EmergencyPlayerUnit.Player_State.AUTO_IDLE, service.Units(0).PlayerState)
+    End Sub
+
+    <Fact>
+    Public Sub WasapiOutputOpensTheStoredEndpointId()
+        Dim output = NewDevices(1, 0.5, 440)
+        Dim unit = UnitSettings(NextPlayerId())
+        unit.Property("WaveOutDeviceID").AddBeforeSelf(New JProperty("WaveOutMode", 1))
+        Dim service As New TestService(Settings(FreePort(), unit))
+        service.Start()
+        Try
+            Assert.Equal("out1", service.Units(0).WaveOutDeviceID)
+            Thread.Sleep(1500)
+            Assert.Contains(OutputPeaks(output), Function(p) p > 0.4)
+        Finally
+            service.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheOutputTapHandsOnTheBytesReadFromTheOffset()
+        Dim source As New BufferedWaveProvider(New WaveFormat(48000, 16, 2)) With {.ReadFully = False}
+        source.AddSamples(New Byte() {1, 2, 3, 4}, 0, 4)
+        Dim tap As New PostStreamingProvider(source)
+        Dim handed As Byte() = Nothing
+        AddHandler tap.DataAvailable, Sub(sender, e) handed = e.Buffer.Take(e.BytesRecorded).ToArray()
+        Assert.Equal(4, tap.Read(New Byte(11) {}, 4, 8))
+        Assert.Equal(New Byte() {1, 2, 3, 4}, handed)
+    End Sub
+
+    <Fact>
+    Public Sub AWaveInputMixesAsFloatSamples()
+        ' One 16-bit stereo frame: 0.5 left, -0.5 right.
+        Dim pcm As New BufferedWaveProvider(New WaveFormat(48000, 16, 2))
+        pcm.AddSamples(New Byte() {0, 64, 0, 192}, 0, 4)
+        Dim mixer As New SampleProviders.MixingSampleProvider({New mixerInput(pcm, mixerInput.inputType.asset)})
+        Dim output(3) As Byte
+        Assert.Equal(4, New SampleProviders.SampleToWaveProvider16(mixer).Read(output, 0, 4))
+        Assert.Equal({16383S, -16383S}, {BitConverter.ToInt16(output, 0), BitConverter.ToInt16(output, 2)})
+    End Sub
+
+    <Fact>
+    Public Sub DumpingTheDelayKeepsLessThanTheOffset()
+        Dim format As New WaveFormat(48000, 16, 2)
+        Dim delay As New DelayBuffer(format, 200)
+        ' 100 ms held, under the 200 ms kept: nothing is skipped.
+        delay.AddSamples(New Byte(19199) {}, 0, 19200)
+        delay.DumpTime(format, 1000, 5000)
+        Assert.Equal(19200, delay.BufferedBytes)
     End Sub
 
     <Fact>

@@ -117,7 +117,7 @@ Public Class EmergencyFilePlayer
             logger.Info(String.Format("{0} - Reader stream length: {1} bytes", _playername, _totalBytes))
 
             Dim l As Integer = fileName.ToString().LastIndexOf(".")
-            Dim jsonFilename As String = Left(fileName, l) + ".json"
+            Dim jsonFilename As String = If(l < 0, fileName, Left(fileName, l)) + ".json"
             ' The sidecar's segue and markerid are source-byte positions; empty or missing leaves 0 (off).
             If File.Exists(jsonFilename) Then
                 Dim sidecar As JObject = JObject.Parse(File.ReadAllText(jsonFilename))

@@ -501,7 +501,7 @@ Public Class EmergencyPlayerUnit
                         PlayerState = Player_State.AUTO_BLACKOUT
                     Else
                         logger.Info("Player_" & playerid & " Mode Change to Auto, Audio Not Failed, No Blackout Event and no Audio Event")
-                        tcpControl.broadcastmessage("STATUS " & "PLAYER_" & playerid & ".INPUTFAIL=FALSE" & [Enum].GetName(GetType(Player_State), value) & vbCrLf, "")
+                        tcpControl.broadcastmessage("STATUS " & "PLAYER_" & playerid & ".INPUTFAIL=FALSE" & vbCrLf, "")
                         StopEmergencyPlayer()
                         PlayerState = Player_State.AUTO_IDLE
                     End If
@@ -1811,6 +1811,7 @@ Public Class EmergencyPlayerUnit
                     silentSamples = 0
                 End If
             Next
+            endReached = True
 
 
         End While

@@ -947,8 +947,8 @@ Public Class EmergencyPlayerUnit
             If System.IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & missingAsset(x)) Then
                 System.IO.File.Delete(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & missingAsset(x))
             End If
-            ' Example: b.wav becomes b, so the metadata file removed is b.json.
-            Dim local As String = Left(missingAsset(x), missingAsset(x).LastIndexOf("."))
+            ' Example: b.wav becomes b, so the metadata file removed is b.json. A name with no dot stays whole.
+            Dim local As String = If(missingAsset(x).LastIndexOf(".") < 0, missingAsset(x), Left(missingAsset(x), missingAsset(x).LastIndexOf(".")))
             If System.IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & local & ".json") Then
                 System.IO.File.Delete(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & local & ".json")
             End If

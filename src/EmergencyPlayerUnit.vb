@@ -948,7 +948,7 @@ Public Class EmergencyPlayerUnit
                 System.IO.File.Delete(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & missingAsset(x))
             End If
             ' Example: b.wav becomes b, so the metadata file removed is b.json. A name with no dot stays whole.
-            Dim local As String = If(missingAsset(x).LastIndexOf(".") < 0, missingAsset(x), Left(missingAsset(x), missingAsset(x).LastIndexOf(".")))
+            Dim local As String = System.IO.Path.GetFileNameWithoutExtension(missingAsset(x))
             If System.IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & local & ".json") Then
                 System.IO.File.Delete(AppDomain.CurrentDomain.BaseDirectory & "PlayLists\" & "Player_" & playerid & "\" & local & ".json")
             End If

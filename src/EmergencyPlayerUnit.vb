@@ -58,7 +58,7 @@ Public Class EmergencyPlayerUnit
 
 #Region "Properties"
 
-    Dim Timer1 As New System.Timers.Timer
+    Dim loadTimer As New System.Timers.Timer
     Dim axiagpiotimer As New System.Timers.Timer
     Dim AudioAnalyseTimer As New System.Timers.Timer
     Public EmergencyPlayerUnitGuid As String = System.Guid.NewGuid.ToString
@@ -856,14 +856,11 @@ Public Class EmergencyPlayerUnit
 
         CheckFolders()
 
-        ' Timer1, so that StopUnit stops it.
-        Dim loadTimer As System.Timers.Timer = Timer1
-
         AddHandler EmergencyPlayList.listChanged, Sub(sender As Object, args As assetEventArg) RaiseEvent updateAudioAsset(EmergencyPlayerUnitGuid, sender, args)
         AddHandler syncAssetSettings.reSyncRequired, Sub()
 
                                                      End Sub
-        AddHandler loadTimer.Elapsed, AddressOf timer1_Tick
+        AddHandler loadTimer.Elapsed, AddressOf loadTimer_Tick
         loadTimer.Interval = 500
         loadTimer.Enabled = True
         loadTimer.Start()
@@ -902,8 +899,8 @@ Public Class EmergencyPlayerUnit
     Public Sub StopUnit()
         axiagpiotimer.Stop()
         axiagpiotimer.Dispose()
-        Timer1.Stop()
-        Timer1.Dispose()
+        loadTimer.Stop()
+        loadTimer.Dispose()
         audioCheckTimer.Stop()
         audioCheckTimer.Dispose()
         AudioAnalyseTimer.Stop()
@@ -1688,7 +1685,7 @@ Public Class EmergencyPlayerUnit
 
     End Sub
 #End Region
-    Private Sub timer1_Tick(sender As Object, e As EventArgs)
+    Private Sub loadTimer_Tick(sender As Object, e As EventArgs)
 
         If (bufferedWaveProvider IsNot Nothing) Then
         End If

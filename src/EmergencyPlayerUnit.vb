@@ -1899,7 +1899,6 @@ Public Class EmergencyPlayerUnit
     End Sub
     Public Sub SendEmailThread(ByVal msg As Object)
 
-        Dim mymsg = msg
         Dim client As New SmtpClient
         Try
             ' The server certificate is accepted only when validation reported no policy errors.
@@ -1908,11 +1907,11 @@ Public Class EmergencyPlayerUnit
          cert As System.Security.Cryptography.X509Certificates.X509Certificate,
          chain As System.Security.Cryptography.X509Certificates.X509Chain,
          sslerror As System.Net.Security.SslPolicyErrors) sslerror = System.Net.Security.SslPolicyErrors.None
-            client.Connect(mymsg.server)
-            client.Send(mymsg.msg)
+            client.Connect(msg.server)
+            client.Send(msg.msg)
             client.Disconnect(True)
-        Catch generatedExceptionName As Exception
-            logger.Debug("DelayUnit_" & playerid & " " & generatedExceptionName.ToString)
+        Catch ex As Exception
+            logger.Debug("DelayUnit_" & playerid & " " & ex.ToString)
         End Try
         ' Disposed outside the Try, so the client is released whether sending failed or not.
         client.Dispose()

@@ -1390,7 +1390,7 @@ Public Class EmergencyPlayerUnit
     Private Function CreateWaveIn(device As Integer) As Boolean
         logger.Debug("Player_" & playerid & " CreateWaveInAggregator")
         ' -1 is the not-found index from the name lookup.
-        If device = (-1) Then
+        If device = -1 Then
             Return False
         End If
         Try
@@ -1586,11 +1586,11 @@ Public Class EmergencyPlayerUnit
             ' Each frame is 4 bytes: 16-bit little-endian left, then right. This holds only while
             ' _globalWaveFormat is 16-bit stereo. Example: low byte 0 and high byte 192 give
             ' -16384, which divides to -0.5.
-            Dim left As Short = CShort((CShort(audioBuffer(index + 1)) << 8) Or audioBuffer(index + 0))
-            Dim right As Integer = CShort((CShort(audioBuffer(index + 3)) << 8) Or audioBuffer(index + 2))
+            Dim left As Short = (CShort(audioBuffer(index + 1)) << 8) Or audioBuffer(index)
+            Dim right As Integer = (CShort(audioBuffer(index + 3)) << 8) Or audioBuffer(index + 2)
             'convert short to float
-            Dim leftf As Single = CSng(CSng(CSng(left) / 32768.0F))
-            Dim rightf As Single = CSng(CSng(CSng(right) / 32768.0F))
+            Dim leftf As Single = CSng(left) / 32768.0F
+            Dim rightf As Single = CSng(right) / 32768.0F
 
             If sampleA Is Nothing Then
                 'If the SampleAggregator = nothing create it
@@ -1625,8 +1625,8 @@ Public Class EmergencyPlayerUnit
     'Create Meters
     Private Sub updateInputMeters(sender As Object, e As MaxSampleEventArgs)
 
-        inLeftDB = Helpers.GetMeterValue(e.MaxSampleLeft, MinDB, (MaxDb))
-        inRightDB = Helpers.GetMeterValue(e.MaxSampleRight, MinDB, (MaxDb))
+        inLeftDB = Helpers.GetMeterValue(e.MaxSampleLeft, MinDB, MaxDb)
+        inRightDB = Helpers.GetMeterValue(e.MaxSampleRight, MinDB, MaxDb)
 
 
     End Sub
@@ -1697,8 +1697,8 @@ Public Class EmergencyPlayerUnit
     Private Sub PostDelayMeter(sender As Object, e As NAudio.Wave.SampleProviders.StreamVolumeEventArgs)
 
 
-        outLeftDB = Helpers.GetMeterValue(e.MaxSampleValues(0), MinDB, (MaxDb))
-        outRightDB = Helpers.GetMeterValue(e.MaxSampleValues(1), MinDB, (MaxDb))
+        outLeftDB = Helpers.GetMeterValue(e.MaxSampleValues(0), MinDB, MaxDb)
+        outRightDB = Helpers.GetMeterValue(e.MaxSampleValues(1), MinDB, MaxDb)
 
         ' Uses the linear peaks from the meter rather than the dB values above, since
         ' SilenceDetect converts to dB itself.
@@ -2123,7 +2123,7 @@ Public Class EmergencyPlayerUnit
 
             If (_mixer.MixerInputs.Count > 1) Then
                 If manualqueue Or PlayerState = Player_State.MANUAL_STOPPED Or (Not emergencyplayerstate And _mode = EmergencyPlayerMode.Mode.AUTO) Then
-                    For reader = (_mixer.MixerInputs.Count() - 1) To (0) Step -1
+                    For reader = _mixer.MixerInputs.Count() - 1 To 0 Step -1
                         Dim peekChannel As mixerInput = TryCast(_mixer.MixerInputs.ElementAtOrDefault(reader), mixerInput)
 
 

@@ -877,10 +877,10 @@ Public Class EmergencyPlayerUnit
 
     End Sub
     Public Sub sendAssetSubscription(ByVal localid As String, ByVal remoteid As String)
-        Dim ss As New subPair
-        ss.localunit = localid
-        ss.remoteunit = remoteid
-        RaiseEvent updateAudioAsset(syncAssetSettings.serverID, ss, New assetEventArg(assetEventArg.updateType.subscribe, assetEventArg.assetType.none, Nothing))
+        Dim pair As New subPair
+        pair.localunit = localid
+        pair.remoteunit = remoteid
+        RaiseEvent updateAudioAsset(syncAssetSettings.serverID, pair, New assetEventArg(assetEventArg.updateType.subscribe, assetEventArg.assetType.none, Nothing))
     End Sub
     Public Function GetTcpControlPorts() As List(Of tcpServer)
 
@@ -2357,7 +2357,7 @@ Public Class EmergencyPlayerUnit
     ''' counts it down by one, so frequency 3 plays an ID, three tracks, then another ID.
     ''' </summary>
     Private Function GetNextTrack() As String
-        Dim removeID As Integer = _playlistCounter
+        Dim currentIndex As Integer = _playlistCounter
 
         ' Station ID override
         If _stationIDfrequencyCounter = 0 AndAlso _stationIDfrequency <> 0 AndAlso StationdIDList.count <> 0 AndAlso _mode <> EmergencyPlayerMode.Mode.MANUAL Then
@@ -2381,8 +2381,8 @@ Public Class EmergencyPlayerUnit
             Return randtrack
         Else
             ' Sequential playback
-            Dim currentTrack As String = EmergencyPlayList.getTrack(removeID)
-            logger.Info("Player_" & playerid & " Selected track in order: " & currentTrack & " (index: " & removeID & ")")
+            Dim currentTrack As String = EmergencyPlayList.getTrack(currentIndex)
+            logger.Info("Player_" & playerid & " Selected track in order: " & currentTrack & " (index: " & currentIndex & ")")
             ' The current index is read first, then the counter advances and wraps. Example with 4
             ' tracks: 0, 1, 2, 3, 0.
             If _playlistCounter = EmergencyPlayList.count - 1 Then
@@ -2511,7 +2511,7 @@ Public Class EmergencyPlayerUnit
             If wslist(wscounter).StatusObj = ctl Then
                 '<SLIO:1|LVL:1>
 
-                RaiseEvent UpdateWS("<SLIO:" & wslist(wscounter)._port & "|LVL:" & If(bool = True, "1", "0") & ">" & Chr(13) & Chr(10), wslist(wscounter).Server)
+                RaiseEvent UpdateWS("<SLIO:" & wslist(wscounter)._port & "|LVL:" & If(bool = True, "1", "0") & ">" & vbCrLf, wslist(wscounter).Server)
             End If
 
 
@@ -2526,12 +2526,12 @@ Public Class EmergencyPlayerUnit
     ''' is True, H when bool is False, and x for the other pins. Example: Pin2 mapped with True
     ''' gives xLxxx.
     ''' </summary>
-    Private Sub SetStandardAxiaPorts(ByVal var As AxiaStatus, ByVal bool As Boolean, ByVal pin1 As AxiaStatus.Status)
+    Private Sub SetStandardAxiaPorts(ByVal var As AxiaStatus, ByVal bool As Boolean, ByVal ctl As AxiaStatus.Status)
         Dim _tempstring(5) As Object
         Dim axiavalue As Integer = 1
         Do Until axiavalue > 5
 
-            If CInt(Helpers.GetPropertyValue(var, "Pin" & axiavalue)) = pin1 Then
+            If CInt(Helpers.GetPropertyValue(var, "Pin" & axiavalue)) = ctl Then
                 If bool Then
                     _tempstring(axiavalue - 1) = "L"
                 Else

@@ -30,7 +30,7 @@ Public Class EmergencyPlayerUnit
 
     Public playerid As Integer
 
-#Region "NADUIO"
+#Region "NAUDIO"
     Dim _waveIn As WaveInEvent
     Dim _waveOut As Object
     Private _mixer As EmergencyMixingProvider
@@ -865,8 +865,8 @@ Public Class EmergencyPlayerUnit
         loadTimer.Enabled = True
         loadTimer.Start()
 
-        predelayencoder = New webencoder(New WaveFormat(48000, 16, 2), LAMEPreset.V9, 128)
-        postdelayencoder = New webencoder(New WaveFormat(48000, 16, 2), LAMEPreset.V9, 128)
+        predelayencoder = New webencoder(_globalWaveFormat, LAMEPreset.V9, 128)
+        postdelayencoder = New webencoder(_globalWaveFormat, LAMEPreset.V9, 128)
         LoadWasapiDevicesCombo()
         LoadWaveOutDevices()
 
@@ -884,9 +884,7 @@ Public Class EmergencyPlayerUnit
     End Sub
     Public Function GetTcpControlPorts() As List(Of tcpServer)
 
-        Dim port = tcpServer.all_servers
-
-        port.RemoveAll(New Predicate(Of tcpServer)(Function(item As tcpServer) item Is Nothing))
+        tcpServer.all_servers.RemoveAll(Function(item) item Is Nothing)
         Return tcpServer.all_servers.OrderBy(Function(x) x.port).ToList
 
 
@@ -2211,7 +2209,7 @@ Public Class EmergencyPlayerUnit
                 PlayedList.Add(DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss.fff tt"), strArr(strArr.Length - 1))
                 emerg_reader.Start()
 
-                Dim sampleRateConversion As New SampleRateConvertor(emerg_reader, New WaveFormat(48000, 16, 2), "emergencyplayer")
+                Dim sampleRateConversion As New SampleRateConvertor(emerg_reader, _globalWaveFormat, "emergencyplayer")
                 _mixer.AddMixerInput(New mixerInput(sampleRateConversion, mixerInput.inputType.asset))
 
                 Dim asset As New FileInfo(_track)
@@ -2253,7 +2251,7 @@ Public Class EmergencyPlayerUnit
             If reader.CreateReaderStream(_track) Then
                 logger.debug("Player_" & playerid & " Successfully created reader stream for: " & _track)
                 reader.Start()
-                Dim sampleRateConversion As New SampleRateConvertor(reader, New WaveFormat(48000, 16, 2), "marker")
+                Dim sampleRateConversion As New SampleRateConvertor(reader, _globalWaveFormat, "marker")
                 _mixer.AddMixerInput(New mixerInput(sampleRateConversion, mixerInput.inputType.asset))
             Else
                 logger.warn("Player_" & playerid & " Failed to create reader stream for: " & _track)
@@ -2294,7 +2292,7 @@ Public Class EmergencyPlayerUnit
 
 
 
-            Dim sampleRateConversion = New SampleRateConvertor(sIdReader, New WaveFormat(48000, 16, 2), "marker")
+            Dim sampleRateConversion = New SampleRateConvertor(sIdReader, _globalWaveFormat, "marker")
             _mixer.AddMixerInput(New mixerInput(sampleRateConversion, mixerInput.inputType.id))
         End If
 

@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports NAudio.Wave
 
 ''' <summary>
@@ -33,9 +32,7 @@ Public Class audioModeProvider
             total = Me.source.Read(buffer, offset, count)
         Else
             For i = 0 To count - 1
-                ' This writes index offset and then advances it. Example: offset 10 writes
-                ' buffer(10) and leaves offset at 11.
-                buffer(Math.Min(Interlocked.Increment(offset), offset - 1)) = 0.0
+                buffer(offset + i) = 0.0
             Next
             ' The full count is reported so the consumer treats silence as normal data.
             total = count

@@ -116,7 +116,7 @@ Public Class EmergencyFilePlayer
             _totalBytes = CInt(Me.readerStream.Length)
             logger.Info(String.Format("{0} - Reader stream length: {1} bytes", _playername, _totalBytes))
 
-            Dim l As Integer = fileName.ToString().LastIndexOf(".")
+            Dim l As Integer = fileName.LastIndexOf(".")
             Dim jsonFilename As String = If(l < 0, fileName, Left(fileName, l)) + ".json"
             ' The sidecar's segue and markerid are source-byte positions; empty or missing leaves 0 (off).
             If File.Exists(jsonFilename) Then

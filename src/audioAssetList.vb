@@ -18,8 +18,7 @@ Public Class audioAssetList
     Public ReadOnly Property AssetList As List(Of audioAsset)
         Get
             SyncLock _lock
-                Dim tmplist As New List(Of audioAsset)(MyList)
-                Return tmplist
+                Return New List(Of audioAsset)(MyList)
             End SyncLock
         End Get
     End Property
@@ -86,8 +85,7 @@ Public Class audioAssetList
         SyncLock _lock
             ' Option Compare Text makes this match case-insensitive. Nothing is returned when no
             ' asset matches.
-            Dim x As audioAsset = MyList.Find(Function(c) c.name = filename)
-            Return x
+            Return MyList.Find(Function(c) c.name = filename)
         End SyncLock
     End Function
 

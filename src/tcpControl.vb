@@ -67,7 +67,7 @@ Public Class tcpControl
         RaiseEvent WebsocketSend(port_info.ToString)
 
         data = New Byte(_client.ReceiveBufferSize - 1) {}
-        _client.GetStream.BeginRead(data, 0, CInt(_client.ReceiveBufferSize), AddressOf ReceiveMessage, Nothing)
+        _client.GetStream.BeginRead(data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
     End Sub
 
     ''' <summary>
@@ -127,7 +127,7 @@ Public Class tcpControl
 
             SyncLock _client.GetStream
                 If _client.Connected Then
-                    _client.GetStream.BeginRead(data, 0, CInt(_client.ReceiveBufferSize), AddressOf ReceiveMessage, Nothing)
+                    _client.GetStream.BeginRead(data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
                 End If
             End SyncLock
 
@@ -600,7 +600,7 @@ Public Class tcpControl
                     Dim res As String = vbCrLf & "BEGIN" & vbCrLf
 
                     Dim arr = unit.GetWaveInDevices()
-                    For idx As Object = 0 To arr.Count - 1
+                    For idx As Integer = 0 To arr.Count - 1
                         If arr IsNot Nothing Then
 
                             res = res & "ID=" & idx.ToString & " NAME=" & arr(idx).FriendlyName & vbCrLf
@@ -616,7 +616,7 @@ Public Class tcpControl
                     Dim res As String = vbCrLf & "BEGIN" & vbCrLf
 
                     Dim arr = unit.GetWaveOutDevices()
-                    For idx As Object = 0 To arr.Count - 1
+                    For idx As Integer = 0 To arr.Count - 1
                         If arr IsNot Nothing Then
 
                             res = res & "ID=" & idx.ToString & " NAME=" & arr(idx).FriendlyName & vbCrLf

@@ -91,8 +91,8 @@ Public Class assetSyncClient
         Try
             logger.Info("Asset Sync Client - [HeartBeat] Attemping Connection to - " & Me.fullAddress)
             Dim postJson As String = JsonConvert.SerializeObject(Me)
-            Dim StringContent As New StringContent(postJson, System.Text.Encoding.UTF8, "application/json")
-            Dim response As HttpResponseMessage = Await client.PostAsync("/sync", StringContent)
+            Dim content As New StringContent(postJson, System.Text.Encoding.UTF8, "application/json")
+            Dim response As HttpResponseMessage = Await client.PostAsync("/sync", content)
             response.EnsureSuccessStatusCode()
             heartBeatCounter = 0
             serverOnlineStatus = True
@@ -122,9 +122,9 @@ Public Class assetSyncClient
             ' obj is late-bound and must expose id, sender and args. A missing member throws,
             ' which is caught and only logged.
             Dim postJson As String = JsonConvert.SerializeObject(New With {.id = obj.id, .sender = obj.sender, .args = obj.args, .remoteunit = _remoteunit})
-            Dim StringContent As New StringContent(postJson, System.Text.Encoding.UTF8, "application/json")
+            Dim content As New StringContent(postJson, System.Text.Encoding.UTF8, "application/json")
             ' An absolute URI, so BaseAddress is not applied.
-            Dim response As HttpResponseMessage = Await client.PostAsync(Me.fullAddress & "/assetupdate", StringContent)
+            Dim response As HttpResponseMessage = Await client.PostAsync(Me.fullAddress & "/assetupdate", content)
             response.EnsureSuccessStatusCode()
             heartBeatCounter = 0
             serverOnlineStatus = True
@@ -142,8 +142,8 @@ Public Class assetSyncClient
     Async Sub sendList(obj As Object, _remoteunit As String, _localunit As String)
         Try
             Dim postJson As String = JsonConvert.SerializeObject(New With {.assets = obj, .remoteunit = _remoteunit, .localunit = _localunit})
-            Dim StringContent As New StringContent(postJson, System.Text.Encoding.UTF8, "application/json")
-            Dim response As HttpResponseMessage = Await client.PostAsync(Me.fullAddress & "/subscribedassetslist", StringContent)
+            Dim content As New StringContent(postJson, System.Text.Encoding.UTF8, "application/json")
+            Dim response As HttpResponseMessage = Await client.PostAsync(Me.fullAddress & "/subscribedassetslist", content)
             response.EnsureSuccessStatusCode()
             heartBeatCounter = 0
             serverOnlineStatus = True
@@ -179,18 +179,18 @@ Public Class assetSyncClient
                         ElseIf assettype = "2" Then
                             typeName = "PlayLists"
                         End If
-                        Dim imcFile As IO.FileInfo = New IO.FileInfo(jsonFilename)
-                        Dim ccfc As MultipartFormDataContent = New MultipartFormDataContent()
+                        Dim jsonFile As IO.FileInfo = New IO.FileInfo(jsonFilename)
+                        Dim jsonForm As MultipartFormDataContent = New MultipartFormDataContent()
                         ' FileShare.Read lets other readers keep the file open during the upload.
-                        Dim fileContent2 As StreamContent = New StreamContent(IO.File.Open(jsonFilename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read))
-                        fileContent2.Headers.Add("Content-Type", "application/json")
-                        fileContent2.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("form-data") With {.Name = """" & imcFile.Name & """", .FileName = """" & imcFile.Name & """"}
-                        ccfc.Add(fileContent2)
-                        Dim response As HttpResponseMessage = Await client.PostAsync(Me.fullAddress & "/uploadfile?guid=" & remoteunit & "&type=" & typeName, ccfc)
+                        Dim jsonContent As StreamContent = New StreamContent(IO.File.Open(jsonFilename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read))
+                        jsonContent.Headers.Add("Content-Type", "application/json")
+                        jsonContent.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("form-data") With {.Name = """" & jsonFile.Name & """", .FileName = """" & jsonFile.Name & """"}
+                        jsonForm.Add(jsonContent)
+                        Dim response As HttpResponseMessage = Await client.PostAsync(Me.fullAddress & "/uploadfile?guid=" & remoteunit & "&type=" & typeName, jsonForm)
                         ' Logged after the post has already returned, before the status check.
-                        logger.Info("Asset Sync Client - [sendAsset] Attempting to Send Asset " & imcFile.Name & " to " & Me.fullAddress & " from: " & localunit & " to: " & remoteunit)
+                        logger.Info("Asset Sync Client - [sendAsset] Attempting to Send Asset " & jsonFile.Name & " to " & Me.fullAddress & " from: " & localunit & " to: " & remoteunit)
                         response.EnsureSuccessStatusCode()
-                        logger.Info("Asset Sync Client -   [sendAsset] Successfully Sent Asset " & imcFile.Name & " to to " & Me.fullAddress & " from: " & localunit & " to: " & remoteunit)
+                        logger.Info("Asset Sync Client -   [sendAsset] Successfully Sent Asset " & jsonFile.Name & " to to " & Me.fullAddress & " from: " & localunit & " to: " & remoteunit)
                     End If
                 Else
                     If assettype = "1" Then
@@ -198,12 +198,12 @@ Public Class assetSyncClient
                     ElseIf assettype = "2" Then
                         typeName = "PlayLists"
                     End If
-                    Dim cfc As MultipartFormDataContent = New MultipartFormDataContent()
+                    Dim form As MultipartFormDataContent = New MultipartFormDataContent()
                     Dim fileContent As StreamContent = New StreamContent(IO.File.Open(asset, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read))
                     fileContent.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("form-data") With {.Name = """" & FI.Name & """", .FileName = """" & FI.Name & """"}
                     fileContent.Headers.Add("Content-Type", Helpers.getMIMETypes(FI.Extension))
-                    cfc.Add(fileContent)
-                    Dim response As HttpResponseMessage = Await client.PostAsync(Me.fullAddress & "/uploadfile?guid=" & remoteunit & "&type=" & typeName, cfc)
+                    form.Add(fileContent)
+                    Dim response As HttpResponseMessage = Await client.PostAsync(Me.fullAddress & "/uploadfile?guid=" & remoteunit & "&type=" & typeName, form)
                     logger.Info("Asset Sync Client - [sendAsset] Attempting to Send Asset " & FI.Name & " to " & Me.fullAddress & " from: " & localunit & " to: " & remoteunit)
                     response.EnsureSuccessStatusCode()
                     logger.Info("Asset Sync Client -   [sendAsset] Successfully Sent Asset " & FI.Name & " to to " & Me.fullAddress & " from: " & localunit & " to: " & remoteunit)
@@ -225,8 +225,8 @@ Public Class assetSyncClient
         Try
             logger.Info("Asset Sync Client - [tryConnect] Attempting to Connect to " & Me.fullAddress)
             Dim postJson As String = JsonConvert.SerializeObject(Me)
-            Dim StringContent As New StringContent(postJson, System.Text.Encoding.UTF8, "application/json")
-            Dim response As HttpResponseMessage = Await client.PostAsync("/sync", StringContent)
+            Dim content As New StringContent(postJson, System.Text.Encoding.UTF8, "application/json")
+            Dim response As HttpResponseMessage = Await client.PostAsync("/sync", content)
             response.EnsureSuccessStatusCode()
             logger.Info("Asset Sync Client -   [tryConnect] Established Connection to " & Me.fullAddress)
             serverOnlineStatus = True

@@ -142,7 +142,7 @@ Public Class assetSyncServer
 
     Public Async Sub requestAsset(remoteunit As String, remoteplayerid As String, asset As String, type As assetEventArg)
         Try
-            Dim jsontest As String = JsonConvert.SerializeObject(New With {
+            Dim postJson As String = JsonConvert.SerializeObject(New With {
                 .playerid = remoteplayerid,
                 .asset = asset,
                 .type = type,
@@ -150,8 +150,8 @@ Public Class assetSyncServer
             })
 
             Dim res As HttpResponseMessage
-            Dim jsonstring As New StringContent(jsontest, Encoding.UTF8, "application/json")
-            res = Await client.PostAsync(fullAddress & "/requestasset", jsonstring)
+            Dim content As New StringContent(postJson, Encoding.UTF8, "application/json")
+            res = Await client.PostAsync(fullAddress & "/requestasset", content)
             res.Headers.Add("Connection", "close")
             res.EnsureSuccessStatusCode()
             heartBeatCounter = 0
@@ -169,10 +169,10 @@ Public Class assetSyncServer
 
         Try
             ' Fields marked JsonIgnore (client, logger, epunits) are left out of this payload.
-            Dim jsontest As String = JsonConvert.SerializeObject(Me)
+            Dim postJson As String = JsonConvert.SerializeObject(Me)
             Dim res As HttpResponseMessage
-            Dim jsonstring As New StringContent(jsontest, Encoding.UTF8, "application/json")
-            res = Await client.PostAsync(fullAddress & "/subscribe", jsonstring)
+            Dim content As New StringContent(postJson, Encoding.UTF8, "application/json")
+            res = Await client.PostAsync(fullAddress & "/subscribe", content)
             res.EnsureSuccessStatusCode()
             Dim responseBody = Await res.Content.ReadAsStringAsync()
             Dim jres = Newtonsoft.Json.Linq.JArray.Parse(responseBody)
@@ -205,14 +205,14 @@ Public Class assetSyncServer
     Public Async Sub sendunsubscriptiontoMaster(_serverid As String, thisunit As String, thatunit As String)
 
         Try
-            Dim jsontest As String = JsonConvert.SerializeObject(New With {
+            Dim postJson As String = JsonConvert.SerializeObject(New With {
                 .serverid = _serverid,
                 .localunit = thisunit,
                 .remoteunit = thatunit
             })
             Dim res As HttpResponseMessage
-            Dim jsonstring As New StringContent(jsontest, Encoding.UTF8, "application/json")
-            res = Await client.PostAsync(fullAddress & "/unsubscribe", jsonstring)
+            Dim content As New StringContent(postJson, Encoding.UTF8, "application/json")
+            res = Await client.PostAsync(fullAddress & "/unsubscribe", content)
             res.EnsureSuccessStatusCode()
             heartBeatCounter = 0
             serverOnlineStatus = True
@@ -232,11 +232,11 @@ Public Class assetSyncServer
         Try
             logger.Info("Asset Sync Server - [HeartBeat] Attemping Connection to - " & fullAddress.ToString())
             Try
-                Dim jsontest As String = JsonConvert.SerializeObject(Me)
+                Dim postJson As String = JsonConvert.SerializeObject(Me)
 
                 Dim res As HttpResponseMessage
-                Dim jsonstring As New StringContent(jsontest, Encoding.UTF8, "application/json")
-                res = Await client.PostAsync(fullAddress & "/sync", jsonstring)
+                Dim content As New StringContent(postJson, Encoding.UTF8, "application/json")
+                res = Await client.PostAsync(fullAddress & "/sync", content)
                 res.EnsureSuccessStatusCode()
                 Dim responseBody = Await res.Content.ReadAsStringAsync()
 
@@ -285,11 +285,11 @@ Public Class assetSyncServer
         Try
             logger.Info("Asset Sync Server - [tryConnect] Attempting to Connect to " & Me.fullAddress.ToString)
 
-            Dim jsontest As String = JsonConvert.SerializeObject(Me)
+            Dim postJson As String = JsonConvert.SerializeObject(Me)
 
             Dim res As HttpResponseMessage
-            Dim jsonstring As New StringContent(jsontest, Encoding.UTF8, "application/json")
-            res = Await client.PostAsync(fullAddress & "/sync", jsonstring)
+            Dim content As New StringContent(postJson, Encoding.UTF8, "application/json")
+            res = Await client.PostAsync(fullAddress & "/sync", content)
             res.EnsureSuccessStatusCode()
             logger.Info("Asset Sync Server -   [tryConnect] Established Connection to " & Me.fullAddress.ToString)
             serverOnlineStatus = True

@@ -75,4 +75,25 @@ Public Class ControlTests
             service.Stop()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub DeletingAControlPortClosesItAndAnUnknownPortFails()
+        NewDevices(1, 0.5, 440)
+        Dim port = FreePort(), second = FreePort(), unused = FreePort()
+        Dim player = NextPlayerId()
+        Dim settings = TestHost.Settings(port, UnitSettings(player))
+        settings("ControlPorts") = New JArray(port, second)
+        Dim service As New TestService(settings)
+        service.Start()
+        Try
+            Using client As New LineClient(port)
+                client.SendAndWait("LOGIN user", "USER LOGGED IN")
+                Assert.Contains("STATUS TCPCONTROLPORT " & second & " DELETED", client.SendAndWait("DEL PLAYER_" & player & ".TCPCONTROLPORT=" & second, "TCPCONTROLPORT"))
+                Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", second))
+                Assert.Contains("STATUS TCPCONTROLPORT " & unused & " DEL FAILED", client.SendAndWait("DEL PLAYER_" & player & ".TCPCONTROLPORT=" & unused, "TCPCONTROLPORT"))
+            End Using
+        Finally
+            service.Stop()
+        End Try
+    End Sub
 End Class

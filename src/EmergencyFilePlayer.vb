@@ -254,11 +254,11 @@ Public Class EmergencyFilePlayer
     ''' counts that aren't whole frames.
     ''' </summary>
     Private Function SourceToDest(ByVal sourceBytes As Long) As Long
-        Return CLng((Me.destBytesPerSample * (sourceBytes / Me.sourceBytesPerSample)))
+        Return CLng(Me.destBytesPerSample * (sourceBytes / Me.sourceBytesPerSample))
     End Function
 
     Private Function DestToSource(ByVal destBytes As Long) As Long
-        Return CLng((Me.sourceBytesPerSample * (destBytes / Me.destBytesPerSample)))
+        Return CLng(Me.sourceBytesPerSample * (destBytes / Me.destBytesPerSample))
     End Function
 
     ' Dispose

@@ -130,12 +130,12 @@ Public Class assetSyncClient
             serverOnlineStatus = True
             status = True
             lastUpdate = DateTime.Now
-            logger.Info("Asset Sync Client - [sendUpdate] Established Connection to " & Me.fullAddress.ToString & "Asset:")
+            logger.Info("Asset Sync Client - [sendUpdate] Established Connection to " & Me.fullAddress & "Asset:")
         Catch ex As HttpRequestException
             ' Failures here do not count toward heartBeatCounter and are not retried.
-            logger.Info("Asset Sync Client - [sendUpdate] Failed to Establish Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Client - [sendUpdate] Failed to Establish Connection to " & Me.fullAddress)
         Catch ex As Exception
-            logger.Info("Asset Sync Client - [sendUpdate] Failed to Establish Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Client - [sendUpdate] Failed to Establish Connection to " & Me.fullAddress)
         End Try
     End Sub
 
@@ -149,11 +149,11 @@ Public Class assetSyncClient
             serverOnlineStatus = True
             status = True
             lastUpdate = DateTime.Now
-            logger.Info("Asset Sync Client - [sendList] Established Connection to " & Me.fullAddress.ToString & "Asset:")
+            logger.Info("Asset Sync Client - [sendList] Established Connection to " & Me.fullAddress & "Asset:")
         Catch ex As HttpRequestException
-            logger.Info("Asset Sync Client - [sendList] Failed to Establish Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Client - [sendList] Failed to Establish Connection to " & Me.fullAddress)
         Catch ex As Exception
-            logger.Info("Asset Sync Client - [sendList] Failed to Establish Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Client - [sendList] Failed to Establish Connection to " & Me.fullAddress)
         End Try
     End Sub
 

@@ -158,10 +158,10 @@ Public Class assetSyncServer
             serverOnlineStatus = True
             status = True
             lastUpdate = Date.Now
-            logger.Info("Asset Sync Server - [requestAsset] Established Connection to " & Me.fullAddress.ToString & " Request Asset from " & name & " Asset name " & asset)
+            logger.Info("Asset Sync Server - [requestAsset] Established Connection to " & Me.fullAddress & " Request Asset from " & name & " Asset name " & asset)
 
         Catch ex As Exception
-            logger.Info("Asset Sync Server - [requestAsset] Failed to Establish Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Server - [requestAsset] Failed to Establish Connection to " & Me.fullAddress)
         End Try
     End Sub
 
@@ -196,9 +196,9 @@ Public Class assetSyncServer
             serverOnlineStatus = True
             status = True
             lastUpdate = Date.Now
-            logger.Info("Asset Sync Server - [Subscription] Established Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Server - [Subscription] Established Connection to " & Me.fullAddress)
         Catch ex As Exception
-            logger.Info("Asset Sync Server - [Subscription] Failed to Establish Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Server - [Subscription] Failed to Establish Connection to " & Me.fullAddress)
         End Try
     End Sub
 
@@ -218,9 +218,9 @@ Public Class assetSyncServer
             serverOnlineStatus = True
             status = True
             lastUpdate = Date.Now
-            logger.Info("Asset Sync Server - [Subscription] Established Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Server - [Subscription] Established Connection to " & Me.fullAddress)
         Catch ex As Exception
-            logger.Info("Asset Sync Server - [Subscription] Failed to Establish Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Server - [Subscription] Failed to Establish Connection to " & Me.fullAddress)
         End Try
 
     End Sub
@@ -230,7 +230,7 @@ Public Class assetSyncServer
         ' next tick; the outer Try makes sure the restart below is still reached.
         heartBeattimer.Stop()
         Try
-            logger.Info("Asset Sync Server - [HeartBeat] Attemping Connection to - " & fullAddress.ToString())
+            logger.Info("Asset Sync Server - [HeartBeat] Attemping Connection to - " & fullAddress)
             Try
                 Dim postJson As String = JsonConvert.SerializeObject(Me)
 
@@ -257,7 +257,7 @@ Public Class assetSyncServer
                 serverOnlineStatus = True
                 status = True
                 lastUpdate = Date.Now
-                logger.Info("Asset Sync Server - [HeartBeat] Established Connection to " & Me.fullAddress.ToString)
+                logger.Info("Asset Sync Server - [HeartBeat] Established Connection to " & Me.fullAddress)
             Catch ex As HttpRequestException
                 heartBeatCounter += 1
                 ' Only the third straight failed heartbeat marks the server offline, about fifteen
@@ -265,13 +265,13 @@ Public Class assetSyncServer
                 ' count to 0.
                 If heartBeatCounter > 2 Then
                     serverOnlineStatus = False
-                    logger.Info("Asset Sync Server - [HeartBeat] Failed to Establish Connection to " & Me.fullAddress.ToString)
+                    logger.Info("Asset Sync Server - [HeartBeat] Failed to Establish Connection to " & Me.fullAddress)
                 End If
             Catch ex As Exception
                 heartBeatCounter += 1
                 If heartBeatCounter > 2 Then
                     serverOnlineStatus = False
-                    logger.Info("Asset Sync Server - [HeartBeat] Failed to Establish Connection to " & Me.fullAddress.ToString)
+                    logger.Info("Asset Sync Server - [HeartBeat] Failed to Establish Connection to " & Me.fullAddress)
                 End If
             End Try
         Catch ex As Exception
@@ -283,7 +283,7 @@ Public Class assetSyncServer
     Public Async Sub tryConnect()
 
         Try
-            logger.Info("Asset Sync Server - [tryConnect] Attempting to Connect to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Server - [tryConnect] Attempting to Connect to " & Me.fullAddress)
 
             Dim postJson As String = JsonConvert.SerializeObject(Me)
 
@@ -291,7 +291,7 @@ Public Class assetSyncServer
             Dim content As New StringContent(postJson, Encoding.UTF8, "application/json")
             res = Await client.PostAsync(fullAddress & "/sync", content)
             res.EnsureSuccessStatusCode()
-            logger.Info("Asset Sync Server -   [tryConnect] Established Connection to " & Me.fullAddress.ToString)
+            logger.Info("Asset Sync Server -   [tryConnect] Established Connection to " & Me.fullAddress)
             serverOnlineStatus = True
             heartBeatCounter = 0
             status = True
@@ -311,7 +311,7 @@ Public Class assetSyncServer
             End SyncLock
         Catch ex As Exception
             status = False
-            logger.Info("Asset Sync Server - [tryConnect] Failed to Establish Connection to " & Me.fullAddress.ToString & " Attemping Retry")
+            logger.Info("Asset Sync Server - [tryConnect] Failed to Establish Connection to " & Me.fullAddress & " Attemping Retry")
             Execute(AddressOf tryConnect, 10000)
         End Try
 

@@ -923,9 +923,9 @@ Public Class EmergencyPlayerUnit
     Public Sub queuedAssetDeletion(ByVal obj As Object)
         Dim NewfileList As New List(Of String)
         Dim OldfileList As New List(Of String)
-        Dim plasts = obj.asset
-        For counter = 0 To plasts.count - 1
-            NewfileList.Add(plasts(counter)(1, 0))
+        Dim assetList = obj.asset
+        For counter = 0 To assetList.count - 1
+            NewfileList.Add(assetList(counter)(1, 0))
         Next
 
 
@@ -1114,7 +1114,7 @@ Public Class EmergencyPlayerUnit
 
                     ' length divides by 2, which gives frames only for stereo files. The 10 s
                     ' stereo example gives 480,000.
-                    Dim o As New JObject(New JProperty("version", "2"), New JProperty("filename", pf.Name),
+                    Dim metadata As New JObject(New JProperty("version", "2"), New JProperty("filename", pf.Name),
                                      New JProperty("channels", reader.WaveFormat.Channels),
                                      New JProperty("sample_rate", reader.WaveFormat.SampleRate),
                                      New JProperty("samples_per_pixel", pixelsPerPeak),
@@ -1123,7 +1123,7 @@ Public Class EmergencyPlayerUnit
                                      New JProperty("segue", ""),
                                      New JProperty("length", reader.Length / 2 / bytesPerSample),
                                      New JProperty("data_sidecar", System.IO.Path.GetFileName(fileDataJson)))
-                    IO.File.WriteAllText(jsonData, JsonConvert.SerializeObject(o, Formatting.Indented))
+                    IO.File.WriteAllText(jsonData, JsonConvert.SerializeObject(metadata, Formatting.Indented))
                     RaiseEvent assetUpdate(playerid, file, "UpdateAudioData")
                     EmergencyPlayer.logger.Debug($"[{EmergencyPlayerUnitName}] Wrote metadata JSON: {jsonData}")
                 Else
@@ -1149,8 +1149,8 @@ Public Class EmergencyPlayerUnit
 
             'Write Waveform_data
 
-            Dim k = New JObject(New JProperty("filename", pf.Name), New JProperty("waveform_data", JArray.FromObject(fileData)))
-            IO.File.WriteAllText(fileDataJson, JsonConvert.SerializeObject(k, Formatting.None))
+            Dim waveform = New JObject(New JProperty("filename", pf.Name), New JProperty("waveform_data", JArray.FromObject(fileData)))
+            IO.File.WriteAllText(fileDataJson, JsonConvert.SerializeObject(waveform, Formatting.None))
             EmergencyPlayer.logger.Debug($"[{EmergencyPlayerUnitName}] Wrote waveform data to: {fileDataJson}")
 
             RaiseEvent assetUpdate(playerid, file, "Completed")
@@ -1874,9 +1874,9 @@ Public Class EmergencyPlayerUnit
             Dim mailGroup As EmailGroup = Me.EmailServerSettings.emailGroups.Find(Function(x) x._guid = Me.EmailGroup)
 
             If mailGroup IsNot Nothing Then
-                Dim k As New EmailMessage(Me.EmailServerSettings.Server.server, Me.EmailServerSettings.Server.port, mailGroup.address, Me.EmailServerSettings.Server.mailfrom, msgbody, subject)
+                Dim message As New EmailMessage(Me.EmailServerSettings.Server.server, Me.EmailServerSettings.Server.port, mailGroup.address, Me.EmailServerSettings.Server.mailfrom, msgbody, subject)
                 mailSend = New Thread(New ParameterizedThreadStart(AddressOf SendEmailThread))
-                mailSend.Start(k)
+                mailSend.Start(message)
             End If
         End If
 
@@ -1888,9 +1888,9 @@ Public Class EmergencyPlayerUnit
             Dim mailGroup As EmailGroup = Me.EmailServerSettings.emailGroups.Find(Function(x) x._guid = Me.EmailGroup)
 
             If mailGroup IsNot Nothing Then
-                Dim k As New EmailMessagewithAttachment(Me.EmailServerSettings.Server.server, Me.EmailServerSettings.Server.port, mailGroup.address, Me.EmailServerSettings.Server.mailfrom, msgbody, subject, file, file2)
+                Dim message As New EmailMessagewithAttachment(Me.EmailServerSettings.Server.server, Me.EmailServerSettings.Server.port, mailGroup.address, Me.EmailServerSettings.Server.mailfrom, msgbody, subject, file, file2)
                 mailSend = New Thread(New ParameterizedThreadStart(AddressOf SendEmailThread))
-                mailSend.Start(k)
+                mailSend.Start(message)
             End If
 
         End If
@@ -2275,9 +2275,9 @@ Public Class EmergencyPlayerUnit
         Dim rand As New Random()
         _track = StationdIDList.getTrack(rand.Next(0, StationdIDList.count))
         If asset <> "" Then
-            Dim k = StationdIDList.AssetList.Find(Function(x) x.fileInfo.Name = asset)
-            If k IsNot Nothing Then
-                _track = k.fileInfo.ToString
+            Dim stationID = StationdIDList.AssetList.Find(Function(x) x.fileInfo.Name = asset)
+            If stationID IsNot Nothing Then
+                _track = stationID.fileInfo.ToString
 
             Else
                 logger.info("Player_" & playerid & " Couldnt Load StationID  " & asset)

@@ -40,9 +40,9 @@ Public Class tcpControl
     ''' Initializes a new instance of the <see cref="tcpControl"/> class.
     ''' </summary>
     ''' <param name="client">The client.</param>
-    Public Sub New(ByVal client As TcpClient, form As List(Of EmergencyPlayerUnit), port As Integer, ByVal log As log4net.ILog)
+    Public Sub New(ByVal client As TcpClient, units As List(Of EmergencyPlayerUnit), port As Integer, ByVal log As log4net.ILog)
         Me.port = port
-        EmergencyPlayerUnits = form
+        EmergencyPlayerUnits = units
         Me.log = log
 
         _client = client

@@ -22,9 +22,9 @@ Public Class tcpServer
     Public Event WebsocketSend(ByVal str As String)
     Public Event RestartService()
 
-    Sub New(port As Integer, form As List(Of EmergencyPlayerUnit))
+    Sub New(port As Integer, units As List(Of EmergencyPlayerUnit))
         Me.port = port
-        Me.DelayUnits = form
+        Me.DelayUnits = units
         ' id is a field initialiser, so it is already set here; each instance gets its own logger
         ' name and appender.
         log = LogManager.GetLogger("TCPControlAppender" + id)

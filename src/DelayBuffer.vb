@@ -125,11 +125,7 @@ Public Class DelayBuffer
             empty = True
         End If
         If empty <> isEmpty Then
-            If empty Then
-                isEmpty = empty
-            Else
-                isEmpty = empty
-            End If
+            isEmpty = empty
         End If
         Return read
     End Function

@@ -116,7 +116,7 @@ Public Class tcpControl
                     is_crlf = True
                 End If
                 Try
-                    Dim ip As IPAddress = IPAddress.Parse(CType(_client.Client.LocalEndPoint, System.Net.IPEndPoint).Address.ToString())
+                    Dim ip As IPAddress = CType(_client.Client.LocalEndPoint, System.Net.IPEndPoint).Address
                     ProcessMessage(str, _clientIP, ip.ToString())
                 Catch ex As Exception
                 End Try

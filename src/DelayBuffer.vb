@@ -124,9 +124,7 @@ Public Class DelayBuffer
             read = count
             empty = True
         End If
-        If empty <> isEmpty Then
-            isEmpty = empty
-        End If
+        isEmpty = empty
         Return read
     End Function
 End Class
